@@ -6,8 +6,8 @@ Imports Rhino.DocObjects
 Imports Rhino.Geometry
 Imports Rhino.Input
 Imports Rhino.Input.Custom
-Imports SelteRenCommons_RH7.SelteRen
-Imports SelteRenCommons_RH7.SelteRen.DrawUserTexts
+Imports DrawUserTexts.SelteRen
+Imports DrawUserTexts.EvmeVo
 
 Namespace DrawUserTexts.DrawUserTexts
 Public Class WS2D_DrawUserTextsCommand
@@ -73,6 +73,7 @@ Public Class WS2D_DrawUserTextsCommand
         AddRefPreview.FontName = m_FontName
 
         Dim m_UseCurveLayer As Boolean = PlugIn.Settings.GetBool("WS2D_AddRef_UseCurveLayer", True)
+        AddRefPreview.UseCurveLayer = m_UseCurveLayer
         AddRefPreview.LayerID = PlugIn.Settings.GetGuid("WS2D_AddRef_LayerID", Guid.Empty)
 
         ' set current layer as output layer if output layer was deleted

@@ -6,8 +6,8 @@ Imports Rhino.Input
 Imports Rhino.Input.Custom
 Imports Rhino.DocObjects
 Imports System.Drawing
-Imports SelteRenCommons_RH7
-Imports SelteRenCommons_RH7.SelteRen
+Imports DrawUserTexts.EvmeVo
+Imports DrawUserTexts.SelteRen
 Imports System.Globalization
 Imports System.Windows.Forms
 
@@ -124,7 +124,7 @@ Public Class WS2D_OutlineToLineCommand
     ' Distinct user text keys across all document curves. They fill the key chooser.
     Dim dictKeyList As List(Of String) = New List(Of String)
     For Each obj As RhinoObject In doc.Objects.FindByObjectType(ObjectType.Curve)
-      For Each KeyName As String In SelteRenCommons_RH7.SelteRen.RhinoFunctions.GetUserStrings(obj)
+      For Each KeyName As String In SelteRen.RhinoFunctions.GetUserStrings(obj)
         If Not dictKeyList.Contains(KeyName) Then
           dictKeyList.Add(KeyName)
         End If
@@ -394,7 +394,7 @@ Public Class WS2D_OutlineToLineCommand
     ' annotations are added as they are.
     If MustAddRef AndAlso OTLPreview.CreatedAnnotationsInfos IsNot Nothing Then
 
-      For Each textinfo As SelteRenCommons_RH7.SelteRen.DrawUserTexts.AnnotationInfo In OTLPreview.CreatedAnnotationsInfos
+      For Each textinfo As EvmeVo.AnnotationInfo In OTLPreview.CreatedAnnotationsInfos
 
         Dim NewObjAttributes As ObjectAttributes = textinfo.Attributes
 
@@ -464,7 +464,7 @@ Public Class WS2D_OutlineToLineCommand
         End If
       Next
       ' Sorted by X so groups are formed from left to right.
-      SelectedCurves = SelteRenCommons_RH7.SelteRen.RhinoFunctions.SortByXLocation(SelectedCurves)
+      SelectedCurves = SelteRen.RhinoFunctions.SortByXLocation(SelectedCurves)
       ' Previous groups are passed in so flipped sides and manual base curves carry over.
       OTLPreview.PreviewCurvesObjectsGroups = GetOutlinesAndArrows(RhinoDoc.ActiveDoc, SelectedCurves.ToArray(), Type,
                                                                  OTLPreview.PreviewCurvesObjectsGroups)
@@ -609,7 +609,7 @@ Public Class WS2D_OutlineToLineCommand
 
       ' The longest curve sets the group orientation. Sorting by X first makes the leftmost curve
       ' win a tie.
-      For Each crv As Curve In SelteRenCommons_RH7.SelteRen.RhinoFunctions.SortByXLocation(COG.Curves.ToArray)
+      For Each crv As Curve In SelteRen.RhinoFunctions.SortByXLocation(COG.Curves.ToArray)
 
         If longestBorder Is Nothing Then
           longestBorder = crv
@@ -701,7 +701,7 @@ Public Class WS2D_OutlineToLineCommand
           For Each AllCurves_cr As Curve In COG.Curves
             ' Curves within 1 degree of tangency with the first fake line form the first border.
             ' When none match, the opposite line is tried.
-            If SelteRenCommons_RH7.SelteRen.RhinoFunctions.CurvesAreTangent(AllCurves_cr, FakeBaseLine1, Math.PI / 180, True) Then
+            If SelteRen.RhinoFunctions.CurvesAreTangent(AllCurves_cr, FakeBaseLine1, Math.PI / 180, True) Then
               SideLines_In.Add(AllCurves_cr)
             Else
               SideLines_Out.Add(AllCurves_cr)
@@ -711,7 +711,7 @@ Public Class WS2D_OutlineToLineCommand
           If SideLines_In.Count = 0 Then
             SideLines_Out.Clear()
             For Each AllCurves_cr As Curve In COG.Curves
-              If SelteRenCommons_RH7.SelteRen.RhinoFunctions.CurvesAreTangent(AllCurves_cr, FakeBaseLine2, Math.PI / 180, True) Then
+              If SelteRen.RhinoFunctions.CurvesAreTangent(AllCurves_cr, FakeBaseLine2, Math.PI / 180, True) Then
                 SideLines_In.Add(AllCurves_cr)
               Else
                 SideLines_Out.Add(AllCurves_cr)
@@ -728,7 +728,7 @@ Public Class WS2D_OutlineToLineCommand
           ' 60 degrees join the first border. The rest become candidates for the second border.
           For Each cr_out As Curve In SideLines_Out
             For Each cr_in As Curve In SideLines_In
-              If SelteRenCommons_RH7.SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False) = False Then
+              If SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False) = False Then
                 CurvesOtherBase_Out.Add(cr_out)
               Else
                 CurvesOtherBase_In.Add(cr_out)
@@ -744,7 +744,7 @@ Public Class WS2D_OutlineToLineCommand
 
           For Each cr_out As Curve In CurvesOtherBase_Out
             For Each cr_in As Curve In SideLines_In
-              If SelteRenCommons_RH7.SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False) Then
+              If SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False) Then
                 CurvesOtherBase_In.Add(cr_out)
               Else
                 CurvesOtherBaseTyped.Add(cr_out)
@@ -952,7 +952,7 @@ Public Class WS2D_OutlineToLineCommand
 
     Dim Tolerance As Double = RhinoDoc.ActiveDoc.ModelAbsoluteTolerance
 
-    For Each blendedCurve In SelteRenCommons_RH7.SelteRen.RhinoFunctions.BlendAndMergeCurves(CurvesToKeep)
+    For Each blendedCurve In SelteRen.RhinoFunctions.BlendAndMergeCurves(CurvesToKeep)
 
       Dim PointForOutLineOK As Point3d = FindOutlineDirectionPoint(CurvesToKeep, blendedCurve, COG, Swap)
 
@@ -1079,7 +1079,7 @@ Public Class WS2D_OutlineToLineCommand
 
     Dim Tolerance As Double = RhinoDoc.ActiveDoc.ModelAbsoluteTolerance
 
-    For Each blendedCurve In SelteRenCommons_RH7.SelteRen.RhinoFunctions.BlendAndMergeCurves(CurvesToKeep)
+    For Each blendedCurve In SelteRen.RhinoFunctions.BlendAndMergeCurves(CurvesToKeep)
       Dim PointForOutLineOK As Point3d = FindOutlineDirectionPoint(CurvesToKeep, blendedCurve, COG, Swap)
 
       Dim loc_LengthArrow As Double = LengthArrow

@@ -8,6 +8,30 @@ Namespace DrawUserTexts.EvmeVo
 Public Class CurveObjectsGroup
     Inherits List(Of CurveObject)
 
+    Private _ReferenceAttributeKey As String
+
+    Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' A group whose reference value is read under the given user-text key.
+    ''' </summary>
+    Sub New(referenceAttributeKey As String)
+        _ReferenceAttributeKey = referenceAttributeKey
+    End Sub
+
+    ''' <summary>
+    ''' The group's value under its key, on the attributes, then on the geometry, of its first curve
+    ''' object; with SearchAllCurves, of the first of its curve objects that has one. Nothing when none has.
+    ''' </summary>
+    Function GetReferenceValue(SearchAllCurves As Boolean) As String
+        For Each crvObj As CurveObject In If(SearchAllCurves, Me, Me.Take(1))
+            Dim value As String = SelteRen.RhinoFunctions.GetUserString(crvObj, _ReferenceAttributeKey, Nothing)
+            If value IsNot Nothing Then Return value
+        Next
+        Return Nothing
+    End Function
+
 #Region "Properties"
 
     ''' <summary>
@@ -17,6 +41,10 @@ Public Class CurveObjectsGroup
     Private _PartID As String
     Property PartID() As String
         Get
+            ' A group made by reference key is named by its reference value, or Undefined without one.
+            If _PartID Is Nothing AndAlso _ReferenceAttributeKey IsNot Nothing Then
+                Return If(GetReferenceValue(False), "Undefined")
+            End If
             Return _PartID
         End Get
         Set(ByVal value As String)
@@ -209,14 +237,15 @@ Public Class CurveObjectsGroup
     ''' </summary>
     Public ReadOnly Property Reference As String
         Get
-            Dim _TADtoolsPlugIn As DrawUserTexts.TextAndDesignTools_RH6.TextAndDesignToolsPlugIn = Rhino.PlugIns.PlugIn.Find(New Guid("e11a9e94-04d1-48ba-b72b-97161f04550e"))
+            Dim _TADtoolsPlugIn As Global.DrawUserTexts.TextAndDesignTools_RH6.TextAndDesignToolsPlugIn = Rhino.PlugIns.PlugIn.Find(New Guid("e11a9e94-04d1-48ba-b72b-97161f04550e"))
             If _TADtoolsPlugIn Is Nothing Then
                 MsgBox("Evmevo failed with code: 4186", MsgBoxStyle.Critical, "MSW Error")
             End If
 
-            ' The attribute key comes from the plugin settings and falls back to
-            ' "RhinoStructure:Reference".
+            ' The attribute key is the group's own when it has one, else it comes from the plugin
+            ' settings and falls back to "RhinoStructure:Reference".
             Dim refKey As String = _TADtoolsPlugIn.Settings.GetString("ReferenceAttrKey", "RhinoStructure:Reference")
+            If _ReferenceAttributeKey IsNot Nothing Then refKey = _ReferenceAttributeKey
 
             ' Only the first curve object is read, so the group must not be empty; Item(0) on an
             ' empty list throws.

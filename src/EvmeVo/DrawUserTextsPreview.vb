@@ -21,6 +21,7 @@ Friend Class DrawUserTextsPreview
     Private _FontName As String
     Private _UseCurveLayer As Boolean
     Private _LayerIndex As Integer
+    Private _LayerID As Guid
     Private _CreatedAnnotationsInfos As New List(Of AnnotationInfo)
 
     Public Property MissingTextFallbackValue As String
@@ -104,6 +105,20 @@ Friend Class DrawUserTextsPreview
         End Get
         Set(value As Integer)
             _LayerIndex = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The output layer's id. Setting it also sets LayerIndex, which places the labels.
+    ''' </summary>
+    Public Property LayerID As Guid
+        Get
+            Return _LayerID
+        End Get
+        Set(value As Guid)
+            _LayerID = value
+            Dim l As Layer = RhinoDoc.ActiveDoc.Layers.FindId(value)
+            If l IsNot Nothing Then LayerIndex = l.Index
         End Set
     End Property
 

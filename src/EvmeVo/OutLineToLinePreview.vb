@@ -67,6 +67,11 @@ Public Class OutLineToLinePreview
         End Set
     End Property
 
+    ''' <summary>
+    ''' The user-text key whose value labels a group.
+    ''' </summary>
+    Public Property ReferenceAttrKey As String
+
     Private IconUndefinedBitmap As New Rhino.Display.DisplayBitmap(New Bitmap(My.Resources.Icon_Undefined))
     Private IconUnmanagedBitmap As New Rhino.Display.DisplayBitmap(New Bitmap(My.Resources.Icon_Unmanaged))
     Private IconErrorBitmap As New Rhino.Display.DisplayBitmap(New Bitmap(My.Resources.Icon_Error))

@@ -9,7 +9,7 @@ Imports System.Globalization
 Imports System.Threading
 
 Namespace DrawUserTexts.EvmeVo
-Public Class WS2D_OutlineToLineCommand
+Friend Class WS2D_OutlineToLineCommand
     Inherits Command
     'static properties
     Private Shared _instance As WS2D_OutlineToLineCommand

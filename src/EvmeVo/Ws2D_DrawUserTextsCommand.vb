@@ -15,7 +15,7 @@ Imports DrawUserTexts.SelteRen
 
 Namespace DrawUserTexts.EvmeVo
 
-Public Class WS2D_DrawUserTextsCommand
+Friend Class WS2D_DrawUserTextsCommand
   Inherits Command
   Public Sub New()
     ' Rhino only creates one instance of each command class defined in a

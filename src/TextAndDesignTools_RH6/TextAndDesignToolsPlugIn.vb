@@ -6,7 +6,7 @@ Namespace DrawUserTexts.TextAndDesignTools_RH6
         Inherits Rhino.PlugIns.PlugIn
 
         Private Shared _instance As TextAndDesignToolsPlugIn
-        Private Const ProductName = "Draw User Texts 1.x"
+        Friend Const ProductName = "Draw User Texts 1.x"
 
         Public Shared SqlErrorMessage As String = Nothing
 
