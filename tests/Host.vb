@@ -40,15 +40,7 @@ Public Module Host
         For Each id In selected
             Doc.Objects.Select(id)
         Next
-        Dim output As New StringWriter
-        Dim previous As TextWriter = Console.Out
-        Console.SetOut(output)
-        Try
-            RhinoApp.RunScript(script, True)
-        Finally
-            Console.SetOut(previous)
-        End Try
-        Return output.ToString()
+        Return Capture(Sub() RhinoApp.RunScript(script, True))
     End Function
 
     Public Function Texts() As List(Of TextEntity)
@@ -57,5 +49,20 @@ Public Module Host
 
     Public Function Curves() As List(Of Curve)
         Return Doc.Objects.GetObjectList(ObjectType.Curve).Select(Function(o) CType(o.Geometry, Curve)).ToList()
+    End Function
+End Module
+
+Public Module Output
+    ''' <summary>What the action printed on the command line.</summary>
+    Public Function Capture(action As Action) As String
+        Dim output As New IO.StringWriter
+        Dim previous As IO.TextWriter = Console.Out
+        Console.SetOut(output)
+        Try
+            action()
+        Finally
+            Console.SetOut(previous)
+        End Try
+        Return output.ToString()
     End Function
 End Module
