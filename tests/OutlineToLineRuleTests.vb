@@ -1,0 +1,50 @@
+Imports Rhino.Geometry
+
+''' <summary>The rules that OutlineToLine rests on.</summary>
+Public Class OutlineToLineRuleTests
+    Private Shared Function Describe(curves As IEnumerable(Of Curve)) As IEnumerable(Of String)
+        Return curves.Select(Function(c) $"{c.PointAtStart.X:0.##},{c.PointAtStart.Y:0.##} {c.PointAtEnd.X:0.##},{c.PointAtEnd.Y:0.##}").OrderBy(Function(s) s)
+    End Function
+
+    <Fact>
+    Public Sub DashCountAndPlacesFollowTheLength()
+        NewDocument()
+        Dim shortLine = AddCurve(Line(0, 0, 160, 0))
+        Dim medium = AddCurve(Line(0, 1000, 1000, 1000))
+        Dim longLine = AddCurve(Line(0, 2000, 10000, 2000))
+        Run("OutlineToLine Type=Outline GroupingMode=None AddReferences=No Offset=8 LengthOffset=100 LengthBetweenOffsets=2000 Enter", shortLine, medium, longLine)
+        Assert.Equal({"0,0 160,0", "0,1000 1000,1000", "0,2000 10000,2000",
+                      "300,2008 400,2008", "3400,2008 3500,2008", "40,8 120,8", "450,1008 550,1008",
+                      "6500,2008 6600,2008", "9600,2008 9700,2008"}.OrderBy(Function(s) s), Describe(Curves()))
+    End Sub
+
+    <Fact>
+    Public Sub ArrowBarbsAreHeldToHalfTheRun()
+        NewDocument()
+        Dim a = AddCurve(Line(0, 0, 60, 0))
+        Run("OutlineToLine Type=Arrow GroupingMode=None LengthArrow=50 AngleArrow=30 Enter", a)
+        Assert.Equal({"0,0 25.98,15", "0,0 60,0", "60,0 34.02,15"}, Describe(Curves()))
+    End Sub
+
+    <Fact>
+    Public Sub PartIdGroupsByTheReferenceKeyAndLabelsEachGroup()
+        NewDocument()
+        Dim a1 = AddCurve(Line(0, 0, 3000, 0), "PartRef", "A")
+        AddCurve(Line(0, 200, 3000, 200), "PartRef", "A")
+        Dim b = AddCurve(Line(0, 5000, 1000, 5000), "PartRef", "B")
+        Run("OutlineToLine Type=Outline GroupingMode=PartID AddReferences=Yes ReferenceAttributeKey PartRef Enter", a1, b)
+        ' The unselected curve of part A is pulled into its group and replaced.
+        Assert.Equal({"0,0 3000,0", "0,5000 1000,5000", "2600,8 2700,8", "300,8 400,8", "450,5008 550,5008"}, Describe(Curves()))
+        Assert.Equal({"A", "B"}, Texts().Select(Function(t) t.PlainText).OrderBy(Function(t) t))
+        Run("OutlineToLine AddReferences=No Escape")
+    End Sub
+
+    <Fact>
+    Public Sub ChangeSideFlipsThePickedPart()
+        NewDocument()
+        Dim a = AddCurve(Line(0, 0, 1000, 0), "Reference", "A")
+        Dim b = AddCurve(Line(0, 3000, 1000, 3000), "Reference", "B")
+        Run("OutlineToLine Type=Outline GroupingMode=None ChangeSide 500,3100 Enter", a, b)
+        Assert.Equal({"0,0 1000,0", "0,3000 1000,3000", "450,2992 550,2992", "450,8 550,8"}, Describe(Curves()))
+    End Sub
+End Class
