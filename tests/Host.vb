@@ -40,7 +40,11 @@ Public Module Host
         For Each id In selected
             Doc.Objects.Select(id)
         Next
-        Return Capture(Sub() RhinoApp.RunScript(script, True))
+        Dim output As String = Capture(Sub() RhinoApp.RunScript(script, True))
+        ' A command or a preview that throws is reported by the host on the command line.
+        Assert.DoesNotContain("Unable to run command", output)
+        Assert.DoesNotContain("Display conduit error", output)
+        Return output
     End Function
 
     Public Function Texts() As List(Of TextEntity)

@@ -29,7 +29,12 @@ Public Class JobTests
         attributes.SetUserString("Reference", "P1")
         Dim a = Doc.Objects.AddCurve(Line(0, 0, 3000, 0), attributes)
         Dim b = AddCurve(Line(0, 1000, 3000, 1000), "Reference", "P22")
-        Run("DrawUserTexts Attribute Reference UseCurveLayer=Yes Enter", a, b)
+        ' The saved settings, untouched by any option: the Reference value, on the curve's layer,
+        ' even after a cancelled run that showed another layer.
+        PlugIn.Settings.SetString("WS2D_AddRef_Attribute", "Reference")
+        PlugIn.Settings.SetBool("WS2D_AddRef_UseCurveLayer", True)
+        Run("DrawUserTexts UseCurveLayer=No Escape")
+        Run("DrawUserTexts Enter", a, b)
         Dim labels = Doc.Objects.GetObjectList(ObjectType.Annotation).ToDictionary(Function(o) CType(o.Geometry, TextEntity).PlainText, Function(o) o.Attributes.LayerIndex)
         Assert.Equal(New Dictionary(Of String, Integer) From {{"P1", layer}, {"P22", 0}}, labels)
     End Sub

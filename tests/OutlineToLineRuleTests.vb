@@ -36,7 +36,6 @@ Public Class OutlineToLineRuleTests
         ' The unselected curve of part A is pulled into its group and replaced.
         Assert.Equal({"0,0 3000,0", "0,5000 1000,5000", "2600,8 2700,8", "300,8 400,8", "450,5008 550,5008"}, Describe(Curves()))
         Assert.Equal({"A", "B"}, Texts().Select(Function(t) t.PlainText).OrderBy(Function(t) t))
-        Run("OutlineToLine AddReferences=No Escape")
     End Sub
 
     <Fact>

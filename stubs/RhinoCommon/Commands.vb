@@ -185,7 +185,7 @@ Namespace Rhino.Runtime
             Dim errorMessage As String = ""
             Dim code As PlugIns.LoadReturnCode = plugIn.Load(errorMessage)
             If code <> PlugIns.LoadReturnCode.Success Then
-                RhinoApp.WriteLine($"Unable to load the plug-in ({code}). {errorMessage}")
+                RhinoApp.WriteLine($"Unable to load the plug-in ({code}). {errorMessage}".Trim())
                 For Each cmd In plugIn.Commands
                     Commands.Remove(cmd)
                 Next

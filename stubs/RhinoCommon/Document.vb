@@ -222,7 +222,6 @@ Namespace Rhino.DocObjects.Tables
             Dim obj As RhinoObject = Find(objectId)
             If obj Is Nothing Then Return False
             Items.Remove(obj)
-            If obj.Selected Then RhinoDoc.OnSelectionChanged(False, False)
             Return True
         End Function
 
