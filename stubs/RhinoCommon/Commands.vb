@@ -226,10 +226,6 @@ Namespace Rhino.ApplicationSettings
             If IsAlias(aliasName) Then Return Aliases(aliasName)
             Return Nothing
         End Function
-
-        Public Shared Function GetNames() As String()
-            Return Aliases.Keys.ToArray()
-        End Function
     End Class
 End Namespace
 

@@ -125,10 +125,6 @@ Namespace Rhino.DocObjects
                 Return _Attributes.GroupCount
             End Get
         End Property
-
-        Public Function IsSelected(checkSubObjects As Boolean) As Integer
-            Return If(Selected, 1, 0)
-        End Function
     End Class
 
     Public Class CurveObject
@@ -285,12 +281,6 @@ Namespace Rhino.DocObjects.Tables
         Public ReadOnly Property CurrentLayer As Layer
             Get
                 Return Items(CurrentLayerIndex)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
             End Get
         End Property
 

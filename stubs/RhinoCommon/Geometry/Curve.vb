@@ -402,10 +402,6 @@ Namespace Rhino.Geometry
             MyBase.New({from, [to]})
         End Sub
 
-        Public Sub New(line As Line)
-            Me.New(line.From, line.To)
-        End Sub
-
         Public ReadOnly Property Line As Line
             Get
                 Return New Line(Pts(0), Pts(1))
@@ -433,16 +429,6 @@ Namespace Rhino.Geometry
             MyBase.New(points)
         End Sub
 
-        Public ReadOnly Property PointCount As Integer
-            Get
-                Return Pts.Count
-            End Get
-        End Property
-
-        Public Function Point(index As Integer) As Point3d
-            Return Pts(index)
-        End Function
-
         Friend Overrides Function Knot(i As Integer) As Double
             Return i
         End Function
@@ -460,10 +446,6 @@ Namespace Rhino.Geometry
         Private Sub New(area As Double, centroid As Point3d)
             Me.Area = area : Me.Centroid = centroid
         End Sub
-
-        Public Shared Function Compute(closedPlanarCurve As Curve) As AreaMassProperties
-            Return Compute(closedPlanarCurve, 0.001)
-        End Function
 
         ''' <summary>Nothing when the curve is not closed or encloses no area.</summary>
         Public Shared Function Compute(closedPlanarCurve As Curve, planarTolerance As Double) As AreaMassProperties

@@ -117,10 +117,6 @@ Namespace Rhino.Geometry
             Return True
         End Function
 
-        Public Function PointAt(u As Double, v As Double) As Point3d
-            Return PointAt(u, v, 0)
-        End Function
-
         Public Function PointAt(u As Double, v As Double, w As Double) As Point3d
             Return Origin + XAxis * u + YAxis * v + ZAxis * w
         End Function
@@ -282,12 +278,6 @@ Namespace Rhino.Geometry
             Dim inside As Func(Of Double, Interval, Boolean) =
                 Function(v, i) If(strict, v > i.Min AndAlso v < i.Max, v >= i.Min - e AndAlso v <= i.Max + e)
             Return inside(q.X, X) AndAlso inside(q.Y, Y) AndAlso inside(q.Z, Z)
-        End Function
-
-        ''' <summary>The eight corners in world coordinates, in the order of BoundingBox.GetCorners.</summary>
-        Public Function GetCorners() As Point3d()
-            Dim pl As Plane = Plane
-            Return BoundingBox.CornersOf(X.Min, X.Max, Y.Min, Y.Max, Z.Min, Z.Max).Select(Function(c) pl.PointAt(c.X, c.Y, c.Z)).ToArray()
         End Function
     End Structure
 
