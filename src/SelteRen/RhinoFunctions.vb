@@ -78,7 +78,7 @@ Public Module RhinoFunctions
         Dim corners As New List(Of Point3d)
         For Each y As Double In {bb.Min.Y, bb.Max.Y}
             For Each x As Double In {bb.Min.X, bb.Max.X}
-                corners.Add(pl.Origin + pl.XAxis * x + pl.YAxis * y)
+                corners.Add(pl.PointAt(x, y, 0))
             Next
         Next
         Return corners

@@ -81,16 +81,15 @@ Namespace Rhino.Geometry
             Dim x0 As Double = If(TextHorizontalAlignment = TextHorizontalAlignment.Center, -width / 2, If(TextHorizontalAlignment = TextHorizontalAlignment.Right, -width, 0))
             Dim y0 As Double = If(TextVerticalAlignment = TextVerticalAlignment.Middle, -height / 2, If(TextVerticalAlignment = TextVerticalAlignment.Top, -height, 0))
             Dim toPlane As Transform = Transform.ChangeBasis(Me.Plane, plane)
-            Dim corners As New List(Of Point3d)
+            Dim box As BoundingBox = BoundingBox.Empty
             For Each x As Double In {x0, x0 + width}
                 For Each y As Double In {y0, y0 + height}
                     Dim corner As New Point3d(x, y, 0)
                     corner.Transform(toPlane)
-                    corners.Add(corner)
+                    box.Include(corner)
                 Next
             Next
-            Return New BoundingBox(New Point3d(corners.Min(Function(c) c.X), corners.Min(Function(c) c.Y), corners.Min(Function(c) c.Z)),
-                                   New Point3d(corners.Max(Function(c) c.X), corners.Max(Function(c) c.Y), corners.Max(Function(c) c.Z)))
+            Return box
         End Function
     End Class
 
