@@ -51,6 +51,25 @@ Public Class DrawUserTextsRuleTests
     End Sub
 
     <Fact>
+    Public Sub CancelledListsKeepTheAttributeAndTheFont()
+        NewDocument()
+        Dim a = AddCurve(Line(0, 0, 3000, 0), "Reference", "P1")
+        Dim font As String = PlugIn.Settings.GetString("WS2D_AddRef_FontName", "Arial")
+        Run("DrawUserTexts Attribute Reference Attribute Escape FontName Escape Enter", a)
+        Assert.Equal("P1", Texts().Single().PlainText)
+        Assert.Equal(font, PlugIn.Settings.GetString("WS2D_AddRef_FontName", Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub ACurvePickedJustBeforeTheEndIsLabelled()
+        NewDocument()
+        Dim a = AddCurve(Line(0, 0, 3000, 0), "Reference", "P1")
+        Dim b = AddCurve(Line(0, 1000, 3000, 1000), "Reference", "P2")
+        Run($"DrawUserTexts Attribute Reference {b}", a)
+        Assert.Equal({"P1", "P2"}, Texts().Select(Function(t) t.PlainText).OrderBy(Function(t) t))
+    End Sub
+
+    <Fact>
     Public Sub EscapeAddsNothingAndKeepsTheSettings()
         NewDocument()
         Dim a = AddCurve(Line(0, 0, 3000, 0), "Reference", "P1")

@@ -32,10 +32,57 @@ Public Class OutlineToLineRuleTests
         Dim a1 = AddCurve(Line(0, 0, 3000, 0), "PartRef", "A")
         AddCurve(Line(0, 200, 3000, 200), "PartRef", "A")
         Dim b = AddCurve(Line(0, 5000, 1000, 5000), "PartRef", "B")
-        Run("OutlineToLine Type=Outline GroupingMode=PartID AddReferences=Yes ReferenceAttributeKey PartRef Enter", a1, b)
+        Run("OutlineToLine Type=Outline GroupingMode=PartID AddReferences=Yes ReferenceAttributeKey PartRef ReferenceAttributeKey Escape Enter", a1, b)
         ' The unselected curve of part A is pulled into its group and replaced.
         Assert.Equal({"0,0 3000,0", "0,5000 1000,5000", "2600,8 2700,8", "300,8 400,8", "450,5008 550,5008"}, Describe(Curves()))
         Assert.Equal({"A", "B"}, Texts().Select(Function(t) t.PlainText).OrderBy(Function(t) t))
+    End Sub
+
+    <Fact>
+    Public Sub APartPickedJustBeforeTheEndIsMarked()
+        NewDocument()
+        Dim a = AddCurve(Line(0, 0, 1000, 0))
+        Dim b = AddCurve(Line(0, 3000, 1000, 3000))
+        Run($"OutlineToLine Type=Outline GroupingMode=None {b}", a)
+        Assert.Equal({"0,0 1000,0", "0,3000 1000,3000", "450,3008 550,3008", "450,8 550,8"}, Describe(Curves()))
+    End Sub
+
+    <Fact>
+    Public Sub ABentRunIsOneBorderWithBarbsOnItsLeft()
+        NewDocument()
+        Dim a = AddCurve(New PolylineCurve({New Point3d(0, 0, 0), New Point3d(1000, 0, 0), New Point3d(1500, -300, 0)}))
+        Run("OutlineToLine Type=Arrow GroupingMode=None LengthArrow=50 AngleArrow=30 Enter", a)
+        Assert.Equal({"0,0 1500,-300", "0,0 43.3,25", "1500,-300 1475.73,-256.28"}, Describe(Curves()))
+    End Sub
+
+    <Fact>
+    Public Sub EachCurveCountsOnceInItsBorder()
+        NewDocument()
+        Dim group As Integer = Doc.Groups.Add()
+        Dim a1 = AddCurve(Line(0, 0, 1500, 0), "Reference", "A", group)
+        AddCurve(Line(1500, 0, 3000, 0), "Reference", "A", group)
+        AddCurve(Line(0, 200, 3000, 200), "Reference", "A", group)
+        Run("OutlineToLine Type=Outline GroupingMode=Group ChangeAllSides Enter", a1)
+        Assert.Equal({"0,200 3000,200", "2600,192 2700,192", "300,192 400,192"}, Describe(Curves()))
+    End Sub
+
+    <Fact>
+    Public Sub ManualPickAsksOnceForThePickedPart()
+        NewDocument()
+        Dim a = AddCurve(Line(0, 0, 1000, 0))
+        Dim b = AddCurve(Line(0, 3000, 1000, 3000))
+        Run("OutlineToLine Type=Outline GroupingMode=None ManualCurvesPick 500,0 500,0 Enter Enter", a, b)
+        Assert.Equal({"0,0 1000,0", "0,3000 1000,3000", "450,3008 550,3008", "450,8 550,8"}, Describe(Curves()))
+    End Sub
+
+    <Fact>
+    Public Sub ALabelMovesAlongAJoinedRunClearOfAnotherPart()
+        NewDocument()
+        Dim a = AddCurve(New PolylineCurve({New Point3d(0, 0, 0), New Point3d(1000, 0, 0), New Point3d(2000, 0, 0)}), "Reference", "A")
+        Dim b = AddCurve(Line(1000, -500, 1000, 500), "Reference", "B")
+        Run("OutlineToLine Type=Outline GroupingMode=None AddReferences=Yes TextHeight=60 ReferenceAttributeKey Reference Enter", a, b)
+        Dim label As TextEntity = Texts().Single(Function(t) t.PlainText = "A")
+        Assert.Equal("1030,15", $"{label.Plane.Origin.X},{label.Plane.Origin.Y}")
     End Sub
 
     <Fact>

@@ -57,7 +57,7 @@ Public Class WS2D_DrawUserTextsCommand
         AddHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
         AddHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
         AddHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
-        AddHandler PreviewTimer.Tick, Sub() PreviewTimerTick()
+        AddHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
 
         ' get local language
         Dim languageCode As Integer = ApplicationSettings.AppearanceSettings.LanguageIdentifier
@@ -126,6 +126,8 @@ Public Class WS2D_DrawUserTextsCommand
                 RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
                 RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
                 RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+                RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
+                PreviewTimer.Stop()
                 doc.Views().Redraw()
                 Return Result.Failure
             End If
@@ -144,14 +146,14 @@ Public Class WS2D_DrawUserTextsCommand
 
             ' Check if selected option is Attribute
             If gObject.OptionIndex() = attributeKeyIndex Then
-                m_AttributeKey = CStr(UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, sUserStrings, m_AttributeKey))
+                m_AttributeKey = If(CStr(UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, sUserStrings, m_AttributeKey)), m_AttributeKey)
                 AddRefPreview.AttributeKey = m_AttributeKey
                 ' check if selected option is FontName    
             ElseIf gObject.OptionIndex() = fontNameOptionIndex Then
                 Dim FontNames As New List(Of String)
                 Dim fontCollection As New InstalledFontCollection
                 Array.ForEach(fontCollection.Families, Sub(fontfamily) FontNames.Add(fontfamily.Name))
-                m_FontName = CStr(UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNames))
+                m_FontName = If(CStr(UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNames)), m_FontName)
                 AddRefPreview.FontName = m_FontName
                 ' Check if selected option is layer
             ElseIf gObject.OptionIndex() = layerOptionIndex Then
@@ -168,6 +170,12 @@ Public Class WS2D_DrawUserTextsCommand
             End If
             RefreshPreview("RunCommand()", Nothing)
         End While
+
+        ' A selection change that the timer has not applied yet is applied before the labels are added.
+        If PreviewTimer.Enabled Then
+            TimerTicks = 5
+            PreviewTimerTick(Nothing, Nothing)
+        End If
 
         ' Save settings for next time
         PlugIn.Settings.SetString("WS2D_AddRef_Attribute", m_AttributeKey)
@@ -204,12 +212,13 @@ Public Class WS2D_DrawUserTextsCommand
         RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+        RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
         doc.Views().Redraw()
         Return Result.Success
 
     End Function
 
-    Private Sub PreviewTimerTick()
+    Private Sub PreviewTimerTick(sender As Object, e As EventArgs)
         TimerTicks += 1
         ' Selection events restart the 100 ms timer, so the curve list is rebuilt only once about
         ' 500 ms (5 ticks) pass with no further selection change.

@@ -95,7 +95,7 @@ Public Class WS2D_OutlineToLineCommand
     AddHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
     AddHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
     AddHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
-    AddHandler PreviewTimer.Tick, Sub() PreviewTimerTick()
+    AddHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
 
     ' The UI culture follows Rhino's language so the My.Resources prompts match it.
     Dim iLangID As Integer
@@ -257,6 +257,8 @@ Public Class WS2D_OutlineToLineCommand
         RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+        RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
+        PreviewTimer.Stop()
         doc.Views.Redraw()
         Return Result.Failure
       End If
@@ -322,7 +324,7 @@ Public Class WS2D_OutlineToLineCommand
 
         If go.OptionIndex = idxReferenceAttributeKey Then
           ' The choices are the user text keys found on document curves when the command started.
-          OTLPreview.ReferenceAttrKey = Rhino.UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, dictKeyList, OTLPreview.ReferenceAttrKey)
+          OTLPreview.ReferenceAttrKey = If(Rhino.UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, dictKeyList, OTLPreview.ReferenceAttrKey), OTLPreview.ReferenceAttrKey)
         End If
 
         If go.OptionIndex = idxGroupingMode Then
@@ -334,6 +336,12 @@ Public Class WS2D_OutlineToLineCommand
 
       Exit While
     End While
+
+    ' A change that the timer has not applied yet is applied before the marks are added.
+    If PreviewTimer.Enabled Then
+      TimerTicks = 5
+      PreviewTimerTick(Nothing, Nothing)
+    End If
 
     'Saving user choices
     PlugIn.Settings.SetByte("WS2D_OutlineToLine_Type", Type)
@@ -426,6 +434,7 @@ Public Class WS2D_OutlineToLineCommand
     RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
     RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
     RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+    RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
     doc.Views.Redraw()
     Return Result.Success
 
@@ -452,7 +461,7 @@ Public Class WS2D_OutlineToLineCommand
 
   End Sub
 
-  Private Sub PreviewTimerTick()
+  Private Sub PreviewTimerTick(sender As Object, e As EventArgs)
 
     TimerTicks += 1
     If TimerTicks >= 5 Then
@@ -727,13 +736,11 @@ Public Class WS2D_OutlineToLineCommand
           ' In two passes, remaining curves that CurvesAreTangent links to a first-border curve at
           ' 60 degrees join the first border. The rest become candidates for the second border.
           For Each cr_out As Curve In SideLines_Out
-            For Each cr_in As Curve In SideLines_In
-              If SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False) = False Then
-                CurvesOtherBase_Out.Add(cr_out)
-              Else
-                CurvesOtherBase_In.Add(cr_out)
-              End If
-            Next
+            If Not SideLines_In.Exists(Function(cr_in) SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False)) Then
+              CurvesOtherBase_Out.Add(cr_out)
+            Else
+              CurvesOtherBase_In.Add(cr_out)
+            End If
           Next
 
           SideLines_In.AddRange(CurvesOtherBase_In)
@@ -743,13 +750,11 @@ Public Class WS2D_OutlineToLineCommand
           CurvesOtherBase_In.Clear()
 
           For Each cr_out As Curve In CurvesOtherBase_Out
-            For Each cr_in As Curve In SideLines_In
-              If SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False) Then
-                CurvesOtherBase_In.Add(cr_out)
-              Else
-                CurvesOtherBaseTyped.Add(cr_out)
-              End If
-            Next
+            If SideLines_In.Exists(Function(cr_in) SelteRen.RhinoFunctions.CurvesAreTangent(cr_out, cr_in, Math.PI / 3, False)) Then
+              CurvesOtherBase_In.Add(cr_out)
+            Else
+              CurvesOtherBaseTyped.Add(cr_out)
+            End If
           Next
 
           SideLines_In.AddRange(CurvesOtherBase_In)
@@ -771,12 +776,14 @@ Public Class WS2D_OutlineToLineCommand
 
           COG.HasOnlyOneBorder = False
 
+          ' A single border gives marks on both of its sides, as a lone curve does.
           If secondBorder.Count = 0 Then
             COG.HasOnlyOneBorder = True
+            secondBorder.AddRange(firstBorder)
           End If
 
-          firstBorder.Sort(Function(x As Curve, y As Curve) CInt(x.GetLength() > y.GetLength()))
-          secondBorder.Sort(Function(x As Curve, y As Curve) CInt(x.GetLength() > y.GetLength()))
+          firstBorder.Sort(Function(x As Curve, y As Curve) y.GetLength().CompareTo(x.GetLength()))
+          secondBorder.Sort(Function(x As Curve, y As Curve) y.GetLength().CompareTo(x.GetLength()))
 
           'Pour les cas où il existe les deux séries de bords
           Dim DoubleBasesList As List(Of Curve) = New List(Of Curve)
@@ -785,21 +792,21 @@ Public Class WS2D_OutlineToLineCommand
           ' take over. The longest becomes the first border and the next one the second.
           For Each cr As Curve In COG.Curves
             If cr.GetLength > FakeBaseLine1.GetLength AndAlso cr.GetLength > FakeBaseLine2.GetLength Then
-              If firstBorder Is Nothing OrElse cr.GetLength > firstBorder(0).GetLength Then
+              If firstBorder.Count = 0 OrElse cr.GetLength > firstBorder(0).GetLength Then
                 DoubleBasesList.Add(cr)
               End If
             End If
           Next
 
           If DoubleBasesList.Count > 0 Then
-            DoubleBasesList.Sort(Function(x As Curve, y As Curve) CInt(x.GetLength() > y.GetLength()))
+            DoubleBasesList.Sort(Function(x As Curve, y As Curve) y.GetLength().CompareTo(x.GetLength()))
             firstBorder = New List(Of Curve)
             firstBorder.Add(DoubleBasesList(0))
             If DoubleBasesList.Count >= 2 Then
               secondBorder = New List(Of Curve)
               secondBorder.Add(DoubleBasesList(1))
             Else
-              secondBorder = New List(Of Curve)
+              secondBorder = New List(Of Curve)(firstBorder)
               COG.HasOnlyOneBorder = True
             End If
           End If
@@ -1058,11 +1065,11 @@ Public Class WS2D_OutlineToLineCommand
               End If
 
           End Select
-          ' The blended base curve itself goes into the output list.
-          OutlinesCurvesList.Add(blendedCurve)
 
         Next
       End If
+      ' The blended base curve itself goes into the output list, once.
+      OutlinesCurvesList.Add(blendedCurve)
 
     Next
 
@@ -1209,7 +1216,7 @@ Public Class WS2D_OutlineToLineCommand
           crTan.Reverse()
         End If
         Dim transform_Copy1b As Rhino.Geometry.Transform = Transform.Translation(crTan)
-        Dim point_Copy1b As Point3d = blendedCurve.PointAtStart
+        Dim point_Copy1b As Point3d = blendedCurve.PointAtEnd
         point_Copy1b.Transform(transform_Copy1b)
 
         Dim dist1 As Double = pointend_Assembly1.DistanceTo(point_Copy1b)
@@ -1289,8 +1296,8 @@ Public Class WS2D_OutlineToLineCommand
 
     For Each CG As CurveObjectsGroup In CurvesGroups
 
-      ' Groups are matched to the picked one by reference value.
-      If CG.GetReferenceValue(False) = selectedCurveGroupByUser.GetReferenceValue(False) Then
+      ' Only the picked group is edited; the others are kept as they are.
+      If CG Is selectedCurveGroupByUser Then
 
         Dim NewOTLCurvesGroup As CurveObjectsGroup = CG
 
@@ -1545,8 +1552,8 @@ Public Class WS2D_OutlineToLineCommand
       Dim lst As List(Of CurveObjectsGroup) = New List(Of CurveObjectsGroup)
 
       For Each CG As CurveObjectsGroup In CurvesGroups
-        ' Every group sharing the picked group's reference value is flipped in place.
-        If CG.GetReferenceValue(False) = CurvesGroup_ToBe_Reversed.GetReferenceValue(False) Then
+        ' The picked group, and every group sharing its non-empty reference value, is flipped in place.
+        If CG Is CurvesGroup_ToBe_Reversed OrElse (Not String.IsNullOrEmpty(CG.GetReferenceValue(False)) AndAlso CG.GetReferenceValue(False) = CurvesGroup_ToBe_Reversed.GetReferenceValue(False)) Then
           Dim NewCG As CurveObjectsGroup = CG
           NewCG.SwapOutlineSide()
           lst.Add(NewCG)

@@ -144,7 +144,7 @@ Public Class CurveObjectsGroup
     ''' </summary>
     Sub AddRemoveOutlineBaseCurveIndexes(curveIndex As Integer)
         ' -1 stands for no curve picked and is ignored.
-        If curveIndex = -1 OrElse curveIndex > Curves.Count Then Exit Sub
+        If curveIndex = -1 OrElse curveIndex >= Curves.Count Then Exit Sub
 
         ' Works as a toggle: passing the same index twice leaves the list as it was.
         If _CustomBaseCurveIndexList.Contains(curveIndex) Then

@@ -39,7 +39,7 @@ Friend Class DrawUserTextsPreview
 
             Dim c As New List(Of Curve)
             For Each oRef In _InputCurveObjects
-                c.Add(oRef.CurveGeometry)
+                If oRef IsNot Nothing Then c.Add(oRef.CurveGeometry)
             Next
 
             Return c

@@ -31,7 +31,7 @@ Public Class OutLineToLinePreview
         Get
             Dim tmpCurves As New List(Of Curve)
             For Each objGrp As CurveObjectsGroup In _PreviewCurvesObjectsGroups
-                tmpCurves.AddRange(objGrp.CurrentOutlines)
+                If objGrp IsNot Nothing Then tmpCurves.AddRange(objGrp.CurrentOutlines)
             Next
             Return tmpCurves
         End Get
@@ -137,7 +137,7 @@ Public Class OutLineToLinePreview
             'store all current outlines
             Dim crvToAnalyse As New List(Of Rhino.Geometry.Curve)
             For Each objGrp As CurveObjectsGroup In _PreviewCurvesObjectsGroups
-                crvToAnalyse.AddRange(objGrp.CurrentOutlines)
+                If objGrp IsNot Nothing Then crvToAnalyse.AddRange(objGrp.CurrentOutlines)
             Next
 
             For Each objGrp As CurveObjectsGroup In _PreviewCurvesObjectsGroups

@@ -199,6 +199,8 @@ Friend Class WS2D_OutlineToLineCommand
                 RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
                 RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
                 RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+                RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
+                PreviewTimer.Stop()
                 doc.Views.Redraw()
                 Return Result.Failure
             ElseIf res <> GetResult.Option Then
@@ -254,6 +256,9 @@ Friend Class WS2D_OutlineToLineCommand
             End If
             RefreshPreview("RunCommand()", Nothing)
         End While
+
+        ' A change that the timer has not applied yet is applied before the marks are added.
+        If PreviewTimer.Enabled Then PreviewTimerTick(Nothing, Nothing)
 
         Me.PlugIn.Settings.SetByte("WS2D_OutlineToLine_Type", CByte(Type))
         Me.PlugIn.Settings.SetString("WS2D_OutlineToLine_Layer", LayerName)
@@ -316,6 +321,7 @@ Friend Class WS2D_OutlineToLineCommand
         RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+        RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
         doc.Views.Redraw()
 
         Return Result.Success
@@ -329,7 +335,7 @@ Friend Class WS2D_OutlineToLineCommand
         PreviewTimer.Stop()
         PreviewTimer.Start()
     End Sub
-    Private Sub PreviewTimerTick()
+    Private Sub PreviewTimerTick(sender As Object, e As EventArgs)
         ' The timer is stopped first so the rebuild runs once per burst.
         PreviewTimer.Stop()
         Dim SortedCurveObjList As New List(Of CurveObject)
@@ -503,16 +509,14 @@ Friend Class WS2D_OutlineToLineCommand
                 Dim ListCrvListCrvWeb1Next As New List(Of Curve)
                 Dim ListCrvRemainingNext As New List(Of Curve)
                 For Each crv As Curve In ListCrvOther
-                    For Each web1crv As Curve In ListCrvWeb1
-                        ' A looser 60 degree tolerance adds curves that continue the first side
-                        ' around corners.
-                        Dim Tangent As Boolean = SelteRen.RhinoFunctions.CurvesAreTangent(crv, web1crv, Math.PI / 3, False)
-                        If Tangent Then
-                            ListCrvListCrvWeb1Next.Add(crv)
-                        Else
-                            ListCrvRemainingNext.Add(crv)
-                        End If
-                    Next
+                    ' A looser 60 degree tolerance adds curves that continue the first side
+                    ' around corners.
+                    Dim Tangent As Boolean = ListCrvWeb1.Exists(Function(web1crv) SelteRen.RhinoFunctions.CurvesAreTangent(crv, web1crv, Math.PI / 3, False))
+                    If Tangent Then
+                        ListCrvListCrvWeb1Next.Add(crv)
+                    Else
+                        ListCrvRemainingNext.Add(crv)
+                    End If
                 Next
                 ListCrvWeb1.AddRange(ListCrvListCrvWeb1Next)
 
@@ -520,14 +524,12 @@ Friend Class WS2D_OutlineToLineCommand
                 Dim ListCrvRemainingNextNext As New List(Of Curve)
                 ListCrvListCrvWeb1Next.Clear()
                 For Each RemainingCrv As Curve In ListCrvRemainingNext
-                    For Each web1Crv As Curve In ListCrvWeb1
-                        Dim Tangent As Boolean = SelteRen.RhinoFunctions.CurvesAreTangent(RemainingCrv, web1Crv, Math.PI / 3, False)
-                        If Tangent Then
-                            ListCrvListCrvWeb1Next.Add(RemainingCrv)
-                        Else
-                            ListCrvRemainingNextNext.Add(RemainingCrv)
-                        End If
-                    Next
+                    Dim Tangent As Boolean = ListCrvWeb1.Exists(Function(web1Crv) SelteRen.RhinoFunctions.CurvesAreTangent(RemainingCrv, web1Crv, Math.PI / 3, False))
+                    If Tangent Then
+                        ListCrvListCrvWeb1Next.Add(RemainingCrv)
+                    Else
+                        ListCrvRemainingNextNext.Add(RemainingCrv)
+                    End If
                 Next
                 ListCrvWeb1.AddRange(ListCrvListCrvWeb1Next)
 
@@ -546,29 +548,33 @@ Friend Class WS2D_OutlineToLineCommand
                 Next
                 CurveObjectGroup.HasOnlyOneBorder = False
                 ' When no curve qualifies, the group is treated as single-sided and its direction
-                ' point comes from the tangent, not the centroid.
-                If CrvsToKeepCopy.Count = 0 Then CurveObjectGroup.HasOnlyOneBorder = True
+                ' point comes from the tangent, not the centroid. Its one side is marked on both
+                ' sides, as a lone curve is.
+                If CrvsToKeepCopy.Count = 0 Then
+                    CurveObjectGroup.HasOnlyOneBorder = True
+                    CrvsToKeepCopy.AddRange(CrvsToKeep)
+                End If
 
-                CrvsToKeep.Sort(Function(x As Curve, y As Curve) x.GetLength > y.GetLength)
-                CrvsToKeepCopy.Sort(Function(x As Curve, y As Curve) x.GetLength > y.GetLength)
+                CrvsToKeep.Sort(Function(x As Curve, y As Curve) y.GetLength.CompareTo(x.GetLength))
+                CrvsToKeepCopy.Sort(Function(x As Curve, y As Curve) y.GetLength.CompareTo(x.GetLength))
                 Dim CrvsToKeepPriority As New List(Of Curve)
                 For Each crv As Curve In CurveObjectGroup.Curves
                     ' A curve longer than both box edges, such as a curved or diagonal edge,
                     ' overrides the web search. The longest becomes the first side and the second
                     ' longest the other side.
                     If crv.GetLength > web1.GetLength AndAlso crv.GetLength > web2.GetLength Then
-                        If CrvsToKeep Is Nothing OrElse crv.GetLength > CrvsToKeep.Item(0).GetLength Then
+                        If CrvsToKeep.Count = 0 OrElse crv.GetLength > CrvsToKeep.Item(0).GetLength Then
                             CrvsToKeepPriority.Add(crv)
                         End If
                     End If
                 Next
                 If CrvsToKeepPriority.Count > 0 Then
-                    CrvsToKeepPriority.Sort(Function(x As Curve, y As Curve) x.GetLength > y.GetLength)
+                    CrvsToKeepPriority.Sort(Function(x As Curve, y As Curve) y.GetLength.CompareTo(x.GetLength))
                     CrvsToKeep = New List(Of Curve)(New Curve() {CrvsToKeepPriority.Item(0)})
                     If CrvsToKeepPriority.Count >= 2 Then
                         CrvsToKeepCopy = New List(Of Curve)(New Curve() {CrvsToKeepPriority.Item(1)})
                     Else
-                        CrvsToKeepCopy = New List(Of Curve)
+                        CrvsToKeepCopy = New List(Of Curve)(CrvsToKeep)
                         CurveObjectGroup.HasOnlyOneBorder = True
                     End If
                 End If
@@ -780,10 +786,10 @@ Friend Class WS2D_OutlineToLineCommand
                             Dim TrimIncrement3 As Double = OffsetCurveLength / 2 - LengthOffset / 2
                             If TrimIncrement3 > 0 Then OutlinesCurvesList.Add(Offset.Trim(CurveEnd.Both, TrimIncrement3))
                     End Select
-                    ' The base curve itself is kept with its dash marks.
-                    OutlinesCurvesList.Add(BlendedcurveToOffset)
                 Next
             End If
+            ' The base curve itself is kept with its dash marks, once.
+            OutlinesCurvesList.Add(BlendedcurveToOffset)
 
         Next
     End Sub
@@ -901,7 +907,7 @@ Friend Class WS2D_OutlineToLineCommand
                 OffsetDirection.Rotate(Math.PI / 2.0, Vector3d.ZAxis)
                 If Swap = True Then OffsetDirection.Reverse()
                 Dim XForm As Transform = Transform.Translation(OffsetDirection)
-                Dim ExternPoint As Point3d = BlendedcurveToOffset.PointAtStart
+                Dim ExternPoint As Point3d = BlendedcurveToOffset.PointAtEnd
                 ExternPoint.Transform(XForm)
                 If EndPointarrowPt1.DistanceTo(ExternPoint) < EndPointarrowPt2.DistanceTo(ExternPoint) Then
                     OutlinesCurvesList.Add(New LineCurve(PointTip, EndPointarrowPt1))

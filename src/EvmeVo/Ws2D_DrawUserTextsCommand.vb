@@ -75,6 +75,7 @@ Friend Class WS2D_DrawUserTextsCommand
     Dim TextFontName As String = Me.PlugIn.Settings.GetString("WS2D_AddRef_FontName", "Arial")
     AddRefPreview.FontName = TextFontName
     Dim UseCurveLayer As Boolean = Me.PlugIn.Settings.GetBool("WS2D_AddRef_UseCurveLayer", True)
+    AddRefPreview.UseCurveLayer = UseCurveLayer
 
 
     Dim go As New GetObject()
@@ -89,6 +90,7 @@ Friend Class WS2D_DrawUserTextsCommand
     go.EnablePostSelect(True)
     go.SetCommandPrompt(My.Resources.STD_SelectCurves)
     Dim OriginalCurrentLayerIndex As Integer = doc.Layers.CurrentLayerIndex
+    AddRefPreview.LayerIndex = OriginalCurrentLayerIndex
 
 
     ' The preview is built at once so preselected curves show labels before any input.
@@ -124,6 +126,8 @@ Friend Class WS2D_DrawUserTextsCommand
         RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
         RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+        RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
+        PreviewTimer.Stop()
         doc.Views.Redraw()
         Return Commands.Result.Failure
       End If
@@ -141,7 +145,7 @@ Friend Class WS2D_DrawUserTextsCommand
 
       If go.OptionIndex() = OptionIndexAttributekey Then
 
-        TextAttribute = Rhino.UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, ExistingAttributes, TextAttribute)
+        TextAttribute = If(Rhino.UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, ExistingAttributes, TextAttribute), TextAttribute)
         AddRefPreview.AttributeKey = TextAttribute
 
       ElseIf go.OptionIndex() = OptionIndexFontName Then
@@ -149,7 +153,7 @@ Friend Class WS2D_DrawUserTextsCommand
         Dim FontNameList As New List(Of String)
         Dim ifc As New InstalledFontCollection()
         Array.ForEach(ifc.Families, Sub(fontfamily) FontNameList.Add(fontfamily.Name))
-        TextFontName = Rhino.UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNameList)
+        TextFontName = If(Rhino.UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNameList), TextFontName)
         AddRefPreview.FontName = TextFontName
 
       ElseIf go.OptionIndex() = OptionIndexCurveLayer Then
@@ -166,6 +170,9 @@ Friend Class WS2D_DrawUserTextsCommand
 
       RefreshPreview("RunCommand()", Nothing)
     Loop
+
+    ' A selection change that the timer has not applied yet is applied before the labels are added.
+    If PreviewTimer.Enabled Then PreviewTimerTick(Nothing, Nothing)
 
     ' Settings are saved only on success, so cancelling keeps the previous values.
     Me.PlugIn.Settings.SetString("WS2D_AddRef_Attribute", TextAttribute)
@@ -209,6 +216,7 @@ Friend Class WS2D_DrawUserTextsCommand
     RemoveHandler RhinoDoc.SelectObjects, AddressOf RefreshPreview
     RemoveHandler RhinoDoc.DeselectObjects, AddressOf RefreshPreview
     RemoveHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
+    RemoveHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
     doc.Views.Redraw()
     Return Commands.Result.Success
   End Function
@@ -316,11 +324,10 @@ Friend Class WS2D_DrawUserTextsCommand
 
       Dim offset As Double = 0
 
-      ' The offset grows by a quarter of the text width and is added to the curve parameter, not
-      ' to arc length. Each step tries mid+offset and then mid-offset, and stops once either
-      ' leaves the domain.
+      ' The offset grows by a quarter of the text width, turned from length into curve parameter.
+      ' Each step tries mid+offset and then mid-offset, and stops once either leaves the domain.
       While intersectionResult = True
-        offset += myAnnotationInfo.TextBoxWidth / 4
+        offset += myAnnotationInfo.TextBoxWidth / 4 / crv.GetLength * crv.Domain.Length
         myAnnotationInfo = GetTextOnCurve(crv.Domain.Mid + offset, doc, crv, TextString, DimStyle.Id, attr, False, TextBoxHeight)
         intersectionResult = TextHasIntersections(doc, myAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
 
@@ -340,9 +347,9 @@ Friend Class WS2D_DrawUserTextsCommand
 
       ' The offset starts at minus one step, so the first pass of the loop tests the midpoint
       ' itself.
-      offset = -myAnnotationInfo.TextBoxWidth / 4
+      offset = -myAnnotationInfo.TextBoxWidth / 4 / crv.GetLength * crv.Domain.Length
       While intersectionResult = True
-        offset += myAnnotationInfo.TextBoxWidth / 4
+        offset += myAnnotationInfo.TextBoxWidth / 4 / crv.GetLength * crv.Domain.Length
         myAnnotationInfo = GetTextOnCurve(crv.Domain.Mid + offset, doc, crv, TextString, DimStyle.Id, attr, True, TextBoxHeight)
         intersectionResult = TextHasIntersections(doc, myAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
 
@@ -641,7 +648,7 @@ Friend Class WS2D_DrawUserTextsCommand
     PreviewTimer.Start()
   End Sub
 
-  Private Sub PreviewTimerTick()
+  Private Sub PreviewTimerTick(sender As Object, e As EventArgs)
     ' The timer is stopped first so each rebuild runs once per burst.
     PreviewTimer.Stop()
 

@@ -241,6 +241,13 @@ Namespace Rhino.Input.Custom
                 Any(Function(o) (o.ObjectType And GeometryFilter) <> 0) Then Return GetResult.Object
             Return result
         End Function
+
+        ''' <summary>An object's id picks it, as a click on it and Enter at once: it is selected and Object is given.</summary>
+        Friend Overrides Function Answer(word As String) As GetResult
+            Dim id As Guid
+            If Not Guid.TryParse(word, id) OrElse Not RhinoDoc.ActiveDoc.Objects.Select(id) Then Return GetResult.NoResult
+            Return GetResult.Object
+        End Function
     End Class
 
     Public Class GetPointDrawEventArgs
