@@ -44,7 +44,7 @@ namespace DrawUserTexts.DrawUserTexts
         {
             get
             {
-                return _InputCurveObjects == null ? null : (from c in _InputCurveObjects select c.CurveGeometry).ToList();
+                return _InputCurveObjects == null ? null : (from c in _InputCurveObjects where c != null select c.CurveGeometry).ToList();
             }
         }
 

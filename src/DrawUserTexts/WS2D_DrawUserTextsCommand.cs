@@ -74,7 +74,7 @@ namespace DrawUserTexts.DrawUserTexts
             RhinoDoc.SelectObjects += this.RefreshPreview;
             RhinoDoc.DeselectObjects += this.RefreshPreview;
             RhinoDoc.DeselectAllObjects += this.RefreshPreview;
-            this.PreviewTimer.Tick += (x, y) => this.PreviewTimerTick();
+            this.PreviewTimer.Tick += this.PreviewTimerTick;
 
             int RhinoLocaleID = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier;
             var local = new System.Globalization.CultureInfo(RhinoLocaleID);
@@ -89,6 +89,7 @@ namespace DrawUserTexts.DrawUserTexts
             AddRefPreview.FontName = FontName;
 
             var UseCurveLayer = PlugIn.Settings.GetBool("WS2D_AddRef_UseCurveLayer", true);
+            AddRefPreview.UseCurveLayer = UseCurveLayer;
 
             var gc = new GetObject { GeometryFilter = ObjectType.Curve, SubObjectSelect = true };
             gc.AcceptUndo(false);
@@ -101,6 +102,7 @@ namespace DrawUserTexts.DrawUserTexts
             gc.SetCommandPrompt(Resources.STD_SelectCurves);
 
             int OutputLayerIndex = doc.Layers.CurrentLayerIndex;
+            AddRefPreview.LayerIndex = OutputLayerIndex;
 
             // Shows a preview immediately for any preselected curves.
             RefreshPreview("RunCommand()", null);
@@ -145,6 +147,8 @@ namespace DrawUserTexts.DrawUserTexts
                     Rhino.RhinoDoc.SelectObjects -= this.RefreshPreview;
                     Rhino.RhinoDoc.DeselectObjects -= this.RefreshPreview;
                     Rhino.RhinoDoc.DeselectAllObjects -= this.RefreshPreview;
+                    this.PreviewTimer.Tick -= this.PreviewTimerTick;
+                    this.PreviewTimer.Stop();
 
                     doc.Views.Redraw();
 
@@ -166,7 +170,7 @@ namespace DrawUserTexts.DrawUserTexts
 
                 if (gc.OptionIndex() == optEnumAttribute)
                 {
-                    Attribute = Conversions.ToString(Dialogs.ShowListBox(Resources.AddRef_ExistingAttributes, Resources.AddRef_SelectAttribute, ExistingUserTextKeys, Attribute));
+                    Attribute = Conversions.ToString(Dialogs.ShowListBox(Resources.AddRef_ExistingAttributes, Resources.AddRef_SelectAttribute, ExistingUserTextKeys, Attribute)) ?? Attribute;
                     AddRefPreview.AttributeKey = Attribute;
                 }
 
@@ -175,8 +179,9 @@ namespace DrawUserTexts.DrawUserTexts
                     var AllFonts = new System.Collections.Generic.List<string>();
                     var installed_fonts = new InstalledFontCollection();
                     Array.ForEach(installed_fonts.Families, (fontfamily) => AllFonts.Add(fontfamily.Name));
+                    installed_fonts.Dispose();
 
-                    FontName = Conversions.ToString(Dialogs.ShowListBox("Font Name", "Select a Font", AllFonts));
+                    FontName = Conversions.ToString(Dialogs.ShowListBox("Font Name", "Select a Font", AllFonts)) ?? FontName;
                     AddRefPreview.FontName = FontName;
                 }
 
@@ -198,6 +203,13 @@ namespace DrawUserTexts.DrawUserTexts
 
                 }
                 RefreshPreview("RunCommand()", null);
+            }
+
+            // A selection change that the timer has not applied yet is applied before the labels are added.
+            if (this.PreviewTimer.Enabled)
+            {
+                this.TimerTicks = 5;
+                this.PreviewTimerTick(null, EventArgs.Empty);
             }
 
             // Loop ends ->
@@ -240,6 +252,7 @@ namespace DrawUserTexts.DrawUserTexts
             RhinoDoc.SelectObjects -= this.RefreshPreview;
             RhinoDoc.DeselectObjects -= this.RefreshPreview;
             RhinoDoc.DeselectAllObjects -= this.RefreshPreview;
+            this.PreviewTimer.Tick -= this.PreviewTimerTick;
             doc.Views.Redraw();
 
             return Result.Success;
@@ -403,11 +416,11 @@ namespace DrawUserTexts.DrawUserTexts
 
                 // Starts one step below zero so the first pass of the loop tests offset 0, which
                 // is the midpoint.
-                TestedDistance = -(AnnotationInfo.TextBoxWidth / 4d);
+                TestedDistance = -(AnnotationInfo.TextBoxWidth / 4d / crv.GetLength() * crv.Domain.Length);
                 while (IsIntersecting)
                 {
-                    // This step is added to a curve parameter without converting it from length.
-                    TestedDistance += AnnotationInfo.TextBoxWidth / 4d;
+                    // The step is turned from length into curve parameter, as in the first search.
+                    TestedDistance += AnnotationInfo.TextBoxWidth / 4d / crv.GetLength() * crv.Domain.Length;
                     AnnotationInfo = GetTextOnCurve(crv.Domain.Mid + TestedDistance, doc, crv, AttributeValue, ExistingMatchingDimesionStyle.Id, attr, true, TextHeightReal);
                     IsIntersecting = TextHasIntersections(doc, ref AnnotationInfo, CurvesToIntersect, CurvesToIgnore, ref ExistingAnnotations);
                     if (IsIntersecting)
@@ -759,7 +772,7 @@ namespace DrawUserTexts.DrawUserTexts
             this.PreviewTimer.Start();
         }
 
-        private void PreviewTimerTick()
+        private void PreviewTimerTick(object sender, EventArgs e)
         {
             this.TimerTicks += 1;
 

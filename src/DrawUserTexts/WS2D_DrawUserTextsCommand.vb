@@ -153,6 +153,7 @@ Public Class WS2D_DrawUserTextsCommand
                 Dim FontNames As New List(Of String)
                 Dim fontCollection As New InstalledFontCollection
                 Array.ForEach(fontCollection.Families, Sub(fontfamily) FontNames.Add(fontfamily.Name))
+                fontCollection.Dispose()
                 m_FontName = If(CStr(UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNames)), m_FontName)
                 AddRefPreview.FontName = m_FontName
                 ' Check if selected option is layer

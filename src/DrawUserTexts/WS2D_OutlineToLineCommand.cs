@@ -111,7 +111,7 @@ namespace DrawUserTexts.DrawUserTexts
             RhinoDoc.SelectObjects += RefreshPreview;
             RhinoDoc.DeselectObjects += RefreshPreview;
             RhinoDoc.DeselectAllObjects += RefreshPreview;
-            PreviewTimer.Tick += (sender, e) => PreviewTimerTick();
+            PreviewTimer.Tick += PreviewTimerTick;
 
 
             // -> Rhino export language switch code
@@ -304,6 +304,8 @@ namespace DrawUserTexts.DrawUserTexts
                     RhinoDoc.SelectObjects -= RefreshPreview;
                     RhinoDoc.DeselectObjects -= RefreshPreview;
                     RhinoDoc.DeselectAllObjects -= RefreshPreview;
+                    PreviewTimer.Tick -= PreviewTimerTick;
+                    PreviewTimer.Stop();
                     doc.Views.Redraw();
                     return Result.Failure;
                 }
@@ -387,7 +389,8 @@ namespace DrawUserTexts.DrawUserTexts
                         // Offers the keys gathered from all curves at the start of the command.
                         // Keys added during the command are not in this list.
                         var sks = Dialogs.ShowListBox(My.Resources.Resources.AddRef_ExistingAttributes, My.Resources.Resources.AddRef_SelectAttribute, usKeys, OTLPreview.ReferenceAttrKey);
-                        OTLPreview.ReferenceAttrKey = Conversions.ToString(sks);
+                        if (sks is not null)
+                            OTLPreview.ReferenceAttrKey = Conversions.ToString(sks);
 
                     }
                 }
@@ -400,6 +403,13 @@ namespace DrawUserTexts.DrawUserTexts
                 // Every option pass restarts the debounce, so the preview is rebuilt with the new
                 // values.
                 RefreshPreview("RunCommand()", null);
+            }
+
+            // A change that the timer has not applied yet is applied before the marks are added.
+            if (PreviewTimer.Enabled)
+            {
+                TimerTicks = 5;
+                PreviewTimerTick(null, EventArgs.Empty);
             }
 
             // added to reload the command last values next time
@@ -512,6 +522,7 @@ namespace DrawUserTexts.DrawUserTexts
             RhinoDoc.SelectObjects -= RefreshPreview;
             RhinoDoc.DeselectObjects -= RefreshPreview;
             RhinoDoc.DeselectAllObjects -= RefreshPreview;
+            PreviewTimer.Tick -= PreviewTimerTick;
 
 
             doc.Views.Redraw();
@@ -539,7 +550,7 @@ namespace DrawUserTexts.DrawUserTexts
         /// Rebuilds the preview only after 5 consecutive ticks, then stops the timer until the next
         /// refresh.
         /// </summary>
-        private void PreviewTimerTick()
+        private void PreviewTimerTick(object sender, EventArgs e)
         {
             TimerTicks += 1;
             if (TimerTicks >= 5)
@@ -832,19 +843,16 @@ namespace DrawUserTexts.DrawUserTexts
 
                     foreach (Curve CurveIndex in CrvNonTan1)
                     {
-                        foreach (Curve CurveIndex2 in CrvTan1)
+                        // check the other borders to check if tangent to the tangent ones previously identified.
+                        if (CrvTan1.Exists(CurveIndex2 => RhinoFunctions.CurvesAreTangent(CurveIndex, CurveIndex2, Math.PI / 180.0 * 60.0, false)))
                         {
-                            // check the other borders to check if tangent to the tangent ones previously identified.
-                            if (RhinoFunctions.CurvesAreTangent(CurveIndex, CurveIndex2, Math.PI / 180.0 * 60.0, false))
-                            {
-                                // should be a angle "connection"
-                                CrvNonTan2.Add(CurveIndex);
-                            }
-                            else
-                            {
-                                // some sort of tangent
-                                CrvTan2.Add(CurveIndex);
-                            }
+                            // should be a angle "connection"
+                            CrvNonTan2.Add(CurveIndex);
+                        }
+                        else
+                        {
+                            // some sort of tangent
+                            CrvTan2.Add(CurveIndex);
                         }
                     }
 
@@ -856,16 +864,13 @@ namespace DrawUserTexts.DrawUserTexts
                     // tricky: another part connected to ?
                     foreach (Curve CurveIndex in CrvTan2)
                     {
-                        foreach (Curve CurveIndex2 in CrvTan1)
+                        if (CrvTan1.Exists(CurveIndex2 => RhinoFunctions.CurvesAreTangent(CurveIndex, CurveIndex2, Math.PI / 180.0 * 60.0, false)))
                         {
-                            if (RhinoFunctions.CurvesAreTangent(CurveIndex, CurveIndex2, Math.PI / 180.0 * 60.0, false))
-                            {
-                                CrvNonTan2.Add(CurveIndex);
-                            }
-                            else
-                            {
-                                CrvTan3.Add(CurveIndex);
-                            }
+                            CrvNonTan2.Add(CurveIndex);
+                        }
+                        else
+                        {
+                            CrvTan3.Add(CurveIndex);
                         }
                     }
 
@@ -893,16 +898,18 @@ namespace DrawUserTexts.DrawUserTexts
 
                     COG.HasOnlyOneBorder = false;
 
-                    // With no second border, only one side gets outlines.
+                    // With no second border, the one border is marked on both of its sides, as a
+                    // lone curve is.
                     if (MultipleCurvesToAnalyze.Count == 0)
                     {
                         COG.HasOnlyOneBorder = true;
+                        MultipleCurvesToAnalyze.AddRange(CurvesToAnalyze);
                     }
 
 
                     // finally sorting all the lists by length, longuest first
-                    CurvesToAnalyze.Sort((Curve x, Curve y) => -((x.GetLength() > y.GetLength()) ? 1 : 0));
-                    MultipleCurvesToAnalyze.Sort((Curve x, Curve y) => -((x.GetLength() > y.GetLength()) ? 1 : 0));
+                    CurvesToAnalyze.Sort((Curve x, Curve y) => y.GetLength().CompareTo(x.GetLength()));
+                    MultipleCurvesToAnalyze.Sort((Curve x, Curve y) => y.GetLength().CompareTo(x.GetLength()));
 
 
 
@@ -916,7 +923,7 @@ namespace DrawUserTexts.DrawUserTexts
                         // second border.
                         if (CurveIndex.GetLength() > LongestEdge1.GetLength() && CurveIndex.GetLength() > LongestEdge2.GetLength())
                         {
-                            if (CurvesToAnalyze == null || CurveIndex.GetLength() > CurvesToAnalyze[0].GetLength())
+                            if (CurvesToAnalyze.Count == 0 || CurveIndex.GetLength() > CurvesToAnalyze[0].GetLength())
                             {
                                 CrvTan4.Add(CurveIndex);
                             }
@@ -925,7 +932,7 @@ namespace DrawUserTexts.DrawUserTexts
 
                     if (CrvTan4.Count > 0)
                     {
-                        CrvTan4.Sort((Curve x, Curve y) => -((x.GetLength() > y.GetLength()) ? 1 : 0));
+                        CrvTan4.Sort((Curve x, Curve y) => y.GetLength().CompareTo(x.GetLength()));
                         CurvesToAnalyze = new List<Curve>() { CrvTan4[0] };
                         if (CrvTan4.Count >= 2)
                         {
@@ -933,7 +940,7 @@ namespace DrawUserTexts.DrawUserTexts
                         }
                         else
                         {
-                            MultipleCurvesToAnalyze = new List<Curve>();
+                            MultipleCurvesToAnalyze = new List<Curve>(CurvesToAnalyze);
                             COG.HasOnlyOneBorder = true;
                         }
                     }
@@ -1282,12 +1289,13 @@ namespace DrawUserTexts.DrawUserTexts
                                         OutlinesCurvesList.Add(singleCrv.Trim(CurveEnd.Both, OutlinePos));
                                     }
                                 }
-                                OutlinesCurvesList.Add(BlendedCurveToOffset);
 
                             }
                         }
                     }
                 }
+                // The blended base curve itself goes into the output list, once.
+                OutlinesCurvesList.Add(BlendedCurveToOffset);
 
             }
 
@@ -1462,7 +1470,7 @@ namespace DrawUserTexts.DrawUserTexts
                     }
 
                     var TransMatset = Transform.Translation(UnitVector);
-                    var PointForDirectVector = BlendedCurveToOffset.PointAtStart;
+                    var PointForDirectVector = BlendedCurveToOffset.PointAtEnd;
                     PointForDirectVector.Transform(TransMatset);
 
 

@@ -153,6 +153,7 @@ Friend Class WS2D_DrawUserTextsCommand
         Dim FontNameList As New List(Of String)
         Dim ifc As New InstalledFontCollection()
         Array.ForEach(ifc.Families, Sub(fontfamily) FontNameList.Add(fontfamily.Name))
+        ifc.Dispose()
         TextFontName = If(Rhino.UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNameList), TextFontName)
         AddRefPreview.FontName = TextFontName
 
