@@ -1,5 +1,4 @@
 Imports System.Drawing.Text
-Imports System.Globalization
 Imports Rhino
 Imports Rhino.Commands
 Imports Rhino.DocObjects
@@ -59,21 +58,17 @@ Public Class WS2D_DrawUserTextsCommand
         AddHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
         AddHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
 
-        ' get local language
-        Dim languageCode As Integer = ApplicationSettings.AppearanceSettings.LanguageIdentifier
-        Dim currentLanguage = New CultureInfo(languageCode)
+        Dim attributeKey As String = PlugIn.Settings.GetString("WS2D_AddRef_Attribute", "Reference")
+        AddRefPreview.AttributeKey = attributeKey
 
-        Dim m_AttributeKey As String = PlugIn.Settings.GetString("WS2D_AddRef_Attribute", "Reference")
-        AddRefPreview.AttributeKey = m_AttributeKey
+        Dim textHeight As Double = PlugIn.Settings.GetDouble("WS2D_AddRef_TextHeight", 60)
+        AddRefPreview.TextHeight = textHeight
 
-        Dim m_TextHeight As Double = PlugIn.Settings.GetDouble("WS2D_AddRef_TextHeight", 60)
-        AddRefPreview.TextHeight = m_TextHeight
+        Dim fontName As String = PlugIn.Settings.GetString("WS2D_AddRef_FontName", "Arial")
+        AddRefPreview.FontName = fontName
 
-        Dim m_FontName As String = PlugIn.Settings.GetString("WS2D_AddRef_FontName", "Arial")
-        AddRefPreview.FontName = m_FontName
-
-        Dim m_UseCurveLayer As Boolean = PlugIn.Settings.GetBool("WS2D_AddRef_UseCurveLayer", True)
-        AddRefPreview.UseCurveLayer = m_UseCurveLayer
+        Dim useCurveLayer As Boolean = PlugIn.Settings.GetBool("WS2D_AddRef_UseCurveLayer", True)
+        AddRefPreview.UseCurveLayer = useCurveLayer
         AddRefPreview.LayerID = PlugIn.Settings.GetGuid("WS2D_AddRef_LayerID", Guid.Empty)
 
         ' set current layer as output layer if output layer was deleted
@@ -99,18 +94,18 @@ Public Class WS2D_DrawUserTextsCommand
             ' Options are rebuilt on every pass so their labels show the current values and the
             ' layer option appears only when curve layers are not used.
             gObject.ClearCommandOptions()
-            Dim attributeKeyIndex As Integer = gObject.AddOption(My.Resources.STD_Attribute, m_AttributeKey)
+            Dim attributeKeyIndex As Integer = gObject.AddOption(My.Resources.STD_Attribute, attributeKey)
             ' The text height is limited to 1.0 to 500.
-            Dim textheightOption As New OptionDouble(m_TextHeight, 1.0, 500)
+            Dim textheightOption As New OptionDouble(textHeight, 1.0, 500)
             gObject.AddOptionDouble(My.Resources.STD_TextHeight, textheightOption)
-            Dim fontNameOptionIndex As Integer = gObject.AddOption(My.Resources.STD_FontName, m_FontName)
-            Dim UseCurveLayerOption As New OptionToggle(m_UseCurveLayer, My.Resources.STD_No, My.Resources.STD_Yes)
+            Dim fontNameOptionIndex As Integer = gObject.AddOption(My.Resources.STD_FontName, fontName)
+            Dim UseCurveLayerOption As New OptionToggle(useCurveLayer, My.Resources.STD_No, My.Resources.STD_Yes)
             gObject.AddOptionToggle(My.Resources.AddRef_UseCurveLayer, UseCurveLayerOption)
 
             ' Stays -1 when the layer option is not offered, so the layer branch below cannot
             ' match an added option.
             Dim layerOptionIndex As Integer = -1
-            If Not m_UseCurveLayer Then
+            If Not useCurveLayer Then
                 layerOptionIndex = gObject.AddOption("Layer", doc.Layers.FindId(AddRefPreview.LayerID).Name)
             End If
             gObject.SetDefaultString("Enter")
@@ -138,24 +133,24 @@ Public Class WS2D_DrawUserTextsCommand
                 Exit While
             End If
 
-            m_TextHeight = textheightOption.CurrentValue
-            AddRefPreview.TextHeight = m_TextHeight
+            textHeight = textheightOption.CurrentValue
+            AddRefPreview.TextHeight = textHeight
 
-            m_UseCurveLayer = UseCurveLayerOption.CurrentValue
-            AddRefPreview.UseCurveLayer = m_UseCurveLayer
+            useCurveLayer = UseCurveLayerOption.CurrentValue
+            AddRefPreview.UseCurveLayer = useCurveLayer
 
             ' Check if selected option is Attribute
             If gObject.OptionIndex() = attributeKeyIndex Then
-                m_AttributeKey = If(CStr(UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, sUserStrings, m_AttributeKey)), m_AttributeKey)
-                AddRefPreview.AttributeKey = m_AttributeKey
+                attributeKey = If(CStr(UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, sUserStrings, attributeKey)), attributeKey)
+                AddRefPreview.AttributeKey = attributeKey
                 ' check if selected option is FontName    
             ElseIf gObject.OptionIndex() = fontNameOptionIndex Then
                 Dim FontNames As New List(Of String)
                 Dim fontCollection As New InstalledFontCollection
                 Array.ForEach(fontCollection.Families, Sub(fontfamily) FontNames.Add(fontfamily.Name))
                 fontCollection.Dispose()
-                m_FontName = If(CStr(UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNames)), m_FontName)
-                AddRefPreview.FontName = m_FontName
+                fontName = If(CStr(UI.Dialogs.ShowListBox("Font Name", "Select a Font", FontNames)), fontName)
+                AddRefPreview.FontName = fontName
                 ' Check if selected option is layer
             ElseIf gObject.OptionIndex() = layerOptionIndex Then
                 Dim currentLayerIndex = doc.Layers.FindId(AddRefPreview.LayerID).Index
@@ -179,10 +174,10 @@ Public Class WS2D_DrawUserTextsCommand
         End If
 
         ' Save settings for next time
-        PlugIn.Settings.SetString("WS2D_AddRef_Attribute", m_AttributeKey)
-        PlugIn.Settings.SetDouble("WS2D_AddRef_TextHeight", m_TextHeight)
-        PlugIn.Settings.SetString("WS2D_AddRef_FontName", m_FontName)
-        PlugIn.Settings.SetBool("WS2D_AddRef_UseCurveLayer", m_UseCurveLayer)
+        PlugIn.Settings.SetString("WS2D_AddRef_Attribute", attributeKey)
+        PlugIn.Settings.SetDouble("WS2D_AddRef_TextHeight", textHeight)
+        PlugIn.Settings.SetString("WS2D_AddRef_FontName", fontName)
+        PlugIn.Settings.SetBool("WS2D_AddRef_UseCurveLayer", useCurveLayer)
         PlugIn.Settings.SetGuid("WS2D_AddRef_LayerID", AddRefPreview.LayerID)
 
         ' need to "build" text annotations here, otherwise derived classes are "losing" the overidden properies

@@ -178,16 +178,13 @@ Public Class WS2D_OutlineToLineCommand
       Dim lLayersList As List(Of String) = New List(Of String)(New String() {My.Resources.STD_Marks, "Traces", My.Resources.OTL_Texts, My.Resources.OTL_OtherLayer})
       Dim idxLayersDefaultValue As Integer = lLayersList.FindIndex(Function(x As String) x = LayerName)
       ' A saved layer name that is none of the three presets selects the other-layer entry.
-      If idxLayersDefaultValue = -1 Then : idxLayersDefaultValue = 3 : End If
+      If idxLayersDefaultValue = -1 Then idxLayersDefaultValue = 3
       Dim idxLayerOptionList As Integer = go.AddOptionList(My.Resources.STD_Layer, lLayersList, idxLayersDefaultValue)
-      Dim idxChangeSide As Integer = -1
-      idxChangeSide = go.AddOption(My.Resources.OTL_ChangeSide)
+      Dim idxChangeSide As Integer = go.AddOption(My.Resources.OTL_ChangeSide)
 
-      Dim idxChangeAllSides As Integer = -1
-      idxChangeAllSides = go.AddOption(My.Resources.OTL_ChangeAllSides)
+      Dim idxChangeAllSides As Integer = go.AddOption(My.Resources.OTL_ChangeAllSides)
 
-      Dim idxManualPick As Integer = -1
-      idxManualPick = go.AddOption(My.Resources.OTL_ManualCurvesPick)
+      Dim idxManualPick As Integer = go.AddOption(My.Resources.OTL_ManualCurvesPick)
 
       Dim idxReferenceAttributeKey As Integer = -1
 
@@ -506,11 +503,9 @@ Public Class WS2D_OutlineToLineCommand
         Continue For
       End If
 
-      Dim curve_Reference As String = String.Empty
-
       ' The reference is read from the object attributes first, then from the geometry user
       ' strings. Nothing becomes an empty string.
-      curve_Reference = CurveObj.Attributes.GetUserString(OTLPreview.ReferenceAttrKey)
+      Dim curve_Reference As String = CurveObj.Attributes.GetUserString(OTLPreview.ReferenceAttrKey)
 
       If String.IsNullOrEmpty(curve_Reference) Then
         curve_Reference = CurveObj.Geometry.GetUserString(OTLPreview.ReferenceAttrKey)
@@ -647,8 +642,7 @@ Public Class WS2D_OutlineToLineCommand
 
       ' The bounding box corners are relative to RefPlane. This transform takes them, and the fake
       ' base lines below, into world coordinates before the Box is fitted.
-      Dim WorldXYPlaneFromRefPlanetransform As Transform = New Transform()
-      WorldXYPlaneFromRefPlanetransform = Rhino.Geometry.Transform.ChangeBasis(RefPlane, Plane.WorldXY)
+      Dim WorldXYPlaneFromRefPlanetransform As Transform = Rhino.Geometry.Transform.ChangeBasis(RefPlane, Plane.WorldXY)
 
       Dim MyBoxPoints As List(Of Point3d) = New List(Of Point3d)
 
@@ -896,7 +890,7 @@ Public Class WS2D_OutlineToLineCommand
 
       If CopyJoinedCrvArray IsNot Nothing AndAlso CopyJoinedCrvArray.Length = 1 Then
         Dim CopyJoinedCrv As Curve = CopyJoinedCrvArray(0)
-        If CopyJoinedCrv.IsClosable(Tolerance) Then : CopyJoinedCrv.MakeClosed(Tolerance) : End If
+        If CopyJoinedCrv.IsClosable(Tolerance) Then CopyJoinedCrv.MakeClosed(Tolerance)
 
         If CopyJoinedCrv.IsClosed Then
 
@@ -996,7 +990,7 @@ Public Class WS2D_OutlineToLineCommand
               Dim Part1Crv As Curve = Nothing
 
               If Part1CurveLength > 0 Then
-                Part1Crv = (OutlineArray.Trim(CurveEnd.Both, Part1CurveLength))
+                Part1Crv = OutlineArray.Trim(CurveEnd.Both, Part1CurveLength)
               End If
 
               If Part1Crv IsNot Nothing Then
@@ -1299,9 +1293,6 @@ Public Class WS2D_OutlineToLineCommand
       ' Only the picked group is edited; the others are kept as they are.
       If CG Is selectedCurveGroupByUser Then
 
-        Dim NewOTLCurvesGroup As CurveObjectsGroup = CG
-
-        Dim lstCurvesToPick As List(Of Curve) = New List(Of Curve)
         Dim go As GetCurvesInOTLGroup = New GetCurvesInOTLGroup(selectedCurveGroupByUser)
 
         go.SetCommandPrompt(My.Resources.OTL_Str_PickCurveAsOutlineBase)
@@ -1322,7 +1313,7 @@ Public Class WS2D_OutlineToLineCommand
           End If
         End While
 
-        lstNewOTLCurvesGroupsList.Add(NewOTLCurvesGroup)
+        lstNewOTLCurvesGroupsList.Add(CG)
 
       Else 'Pour les autres parts
         lstNewOTLCurvesGroupsList.Add(CG)
@@ -1380,7 +1371,6 @@ Public Class WS2D_OutlineToLineCommand
       ElseIf CurvesGroup.Curves.Count = 1 Then
         Return 0
       Else
-        Dim firstCurveOnGroup As Curve = CurvesGroup.Curves(0)
         Dim curveIndex As Integer = 0
         Dim par As Double
 
@@ -1392,7 +1382,6 @@ Public Class WS2D_OutlineToLineCommand
           Dim PickDistance As Double = PickedPoint.DistanceTo(CurvesGroup.Curves(i).PointAt(par))
           If PickDistance < FirstCurvePickDistance Then
             FirstCurvePickDistance = PickDistance
-            firstCurveOnGroup = CurvesGroup.Curves(i)
             curveIndex = i
           End If
         Next
@@ -1554,9 +1543,8 @@ Public Class WS2D_OutlineToLineCommand
       For Each CG As CurveObjectsGroup In CurvesGroups
         ' The picked group, and every group sharing its non-empty reference value, is flipped in place.
         If CG Is CurvesGroup_ToBe_Reversed OrElse (Not String.IsNullOrEmpty(CG.GetReferenceValue(False)) AndAlso CG.GetReferenceValue(False) = CurvesGroup_ToBe_Reversed.GetReferenceValue(False)) Then
-          Dim NewCG As CurveObjectsGroup = CG
-          NewCG.SwapOutlineSide()
-          lst.Add(NewCG)
+          CG.SwapOutlineSide()
+          lst.Add(CG)
         Else
           lst.Add(CG)
 
