@@ -16,7 +16,7 @@ Public Class AnnotationInfo
     Private _IsLeader As Boolean = False
     Private _LeaderPath2D As New List(Of Point2d)
     Private _LeaderPath3D As New List(Of Point3d)
-    Private _BoundingboxCurves As PolylineCurve
+    Private _BoundingCurve As PolylineCurve
     Private _TextAttributes As ObjectAttributes
     Private _UnsolvedIntersection As Boolean = False
     Private _Attributes As New ObjectAttributes
@@ -142,10 +142,10 @@ Public Class AnnotationInfo
 
     Public Property BoundingCurve As PolylineCurve
         Get
-            Return _BoundingboxCurves
+            Return _BoundingCurve
         End Get
         Set(value As PolylineCurve)
-            _BoundingboxCurves = value
+            _BoundingCurve = value
         End Set
     End Property
 

@@ -237,14 +237,14 @@ Public Class CurveObjectsGroup
     ''' </summary>
     Public ReadOnly Property Reference As String
         Get
-            Dim _TADtoolsPlugIn As Global.DrawUserTexts.TextAndDesignTools_RH6.TextAndDesignToolsPlugIn = Rhino.PlugIns.PlugIn.Find(New Guid("e11a9e94-04d1-48ba-b72b-97161f04550e"))
-            If _TADtoolsPlugIn Is Nothing Then
+            Dim thisPlugIn As Global.DrawUserTexts.TextAndDesignTools_RH6.TextAndDesignToolsPlugIn = Rhino.PlugIns.PlugIn.Find(New Guid("e11a9e94-04d1-48ba-b72b-97161f04550e"))
+            If thisPlugIn Is Nothing Then
                 MsgBox("Evmevo failed with code: 4186", MsgBoxStyle.Critical, "MSW Error")
             End If
 
             ' The attribute key is the group's own when it has one, else it comes from the plugin
             ' settings and falls back to "RhinoStructure:Reference".
-            Dim refKey As String = _TADtoolsPlugIn.Settings.GetString("ReferenceAttrKey", "RhinoStructure:Reference")
+            Dim refKey As String = thisPlugIn.Settings.GetString("ReferenceAttrKey", "RhinoStructure:Reference")
             If _ReferenceAttributeKey IsNot Nothing Then refKey = _ReferenceAttributeKey
 
             ' Only the first curve object is read, so the group must not be empty; Item(0) on an

@@ -13,7 +13,7 @@ Friend Class DrawUserTextsPreview
 
     Inherits DisplayConduit
 
-    Private IconUndefinedBitmap As New DisplayBitmap(New System.Drawing.Bitmap(CType(My.Resources.Icon_Undefined, System.Drawing.Image)))
+    Private IconUndefinedBitmap As New DisplayBitmap(New System.Drawing.Bitmap(My.Resources.Icon_Undefined))
     Private _MissingTextFallbackValue As String = "???"
     Private _InputCurveObjects As New List(Of CurveObject)
     Private _TextHeight As Double
@@ -135,22 +135,21 @@ Friend Class DrawUserTextsPreview
         _CreatedAnnotationsInfos.Clear()
 
         If Me.InputCurves IsNot Nothing AndAlso Me.InputCurves.Count > 0 Then
-            Dim rhDoc As RhinoDoc = RhinoDoc.ActiveDoc
             ' The meter upper bound is Count - 1. For example, 5 curves give a range of 0 to 4.
-            Dim squares = Me.InputCurveObjects.Count - 1
+            Dim lastIndex = Me.InputCurveObjects.Count - 1
 
-            Call StatusBar.ShowProgressMeter(0, squares, My.Resources.AddRef_GeneratingAnnotations, True, True)
-            For Each oCemntRef In Me.InputCurveObjects
+            Call StatusBar.ShowProgressMeter(0, lastIndex, My.Resources.AddRef_GeneratingAnnotations, True, True)
+            For Each crvObj In Me.InputCurveObjects
 
 
                 ' Advanced before the Nothing check so skipped entries still move the meter.
                 Call StatusBar.UpdateProgressMeter(1, False)
 
-                If oCemntRef Is Nothing Then Continue For
+                If crvObj Is Nothing Then Continue For
 
                 ' InputCurves builds a new list on each access. The labels made so far in this
                 ' pass are passed in, so each call sees the ones before it.
-                Dim iTextInfo As AnnotationInfo = WS2D_DrawUserTextsCommand.CreateAnnotationInfo(oCemntRef,
+                Dim iTextInfo As AnnotationInfo = WS2D_DrawUserTextsCommand.CreateAnnotationInfo(crvObj,
                                                                                                  TextHeight,
                                                                                                  FontName,
                                                                                                  Me.InputCurves,

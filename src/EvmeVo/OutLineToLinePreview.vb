@@ -97,18 +97,18 @@ Public Class OutLineToLinePreview
         _CreatedAnnotationsInfos.Clear()
 
         If MustAddRef AndAlso Me.PreviewCurvesObjectsGroups IsNot Nothing AndAlso Me.PreviewCurvesObjectsGroups.Count > 0 Then
-            Dim doc As RhinoDoc = rhinoDoc.ActiveDoc
+            Dim doc As RhinoDoc = RhinoDoc.ActiveDoc
             ' Range 0 to Count-1, advanced by one step per group.
             Rhino.UI.StatusBar.ShowProgressMeter(0, _PreviewCurvesObjectsGroups.Count - 1, "Generating Annotations", True, True)
             For Each objgrp As CurveObjectsGroup In _PreviewCurvesObjectsGroups
                 Rhino.UI.StatusBar.UpdateProgressMeter(1, False)
-                If objgrp Is Nothing = True Then Continue For
+                If objgrp Is Nothing Then Continue For
                 Dim rslt As AnnotationInfo = Nothing
                 If objgrp.CurrentOutlines.Count <> 0 Then
                     ' The label uses the last current outline curve and the attributes of the
                     ' first curve object. The list filled so far is passed in, so each call
                     ' receives the annotations of the earlier groups.
-                    rslt = WS2D_DrawUserTextsCommand.CreateAnnotationInfo(doc, objgrp.CurrentOutlines(objgrp.CurrentOutlines.Count - 1), CType(objgrp.Item(0), Rhino.DocObjects.RhinoObject).Attributes, objgrp.Reference, _TextHeight, "Verdana", PreviewCurves, objgrp.CurrentOutlines, _CreatedAnnotationsInfos, "")
+                    rslt = WS2D_DrawUserTextsCommand.CreateAnnotationInfo(doc, objgrp.CurrentOutlines(objgrp.CurrentOutlines.Count - 1), objgrp.Item(0).Attributes, objgrp.Reference, _TextHeight, "Verdana", PreviewCurves, objgrp.CurrentOutlines, _CreatedAnnotationsInfos, "")
                 End If
                 If rslt IsNot Nothing Then
                     _CreatedAnnotationsInfos.Add(rslt)
@@ -127,18 +127,10 @@ Public Class OutLineToLinePreview
     ''' </summary>
     Protected Overrides Sub PostDrawObjects(e As DrawEventArgs)
         If _PreviewCurvesObjectsGroups IsNot Nothing AndAlso _PreviewCurvesObjectsGroups.Count > 0 Then
-            Dim currentDoc As RhinoDoc = rhinoDoc.ActiveDoc
-
             ' With depth testing and depth writing off, the preview draws over the model geometry.
             e.Display.DepthMode = Rhino.Display.DepthMode.AlwaysInFront
             e.Display.EnableDepthWriting(False)
             e.Display.EnableDepthTesting(False)
-
-            'store all current outlines
-            Dim crvToAnalyse As New List(Of Rhino.Geometry.Curve)
-            For Each objGrp As CurveObjectsGroup In _PreviewCurvesObjectsGroups
-                If objGrp IsNot Nothing Then crvToAnalyse.AddRange(objGrp.CurrentOutlines)
-            Next
 
             For Each objGrp As CurveObjectsGroup In _PreviewCurvesObjectsGroups
                 If objGrp Is Nothing Then Continue For
@@ -173,10 +165,9 @@ Public Class OutLineToLinePreview
                     End If
 
                     If objGrp.CustomBaseCurveIndexList IsNot Nothing AndAlso objGrp.CustomBaseCurveIndexList.Count > 0 Then
-                        Dim tmppt As Point3d
                         ' The icon is placed at 40% of the curve's length.
-                        tmppt = objGrp.CurrentOutlines(objGrp.CustomBaseCurveIndexList.Count - 1).PointAtNormalizedLength(0.4)
-                        e.Display.DrawSprite(IconUserDefinedBitmap, e.Viewport.WorldToClient(tmppt), 20)
+                        Dim iconPoint As Point3d = objGrp.CurrentOutlines(objGrp.CustomBaseCurveIndexList.Count - 1).PointAtNormalizedLength(0.4)
+                        e.Display.DrawSprite(IconUserDefinedBitmap, e.Viewport.WorldToClient(iconPoint), 20)
                     End If
 
                 End If
@@ -231,14 +222,14 @@ Public Class OutLineToLinePreview
             ' The frame fits the widest legend string. The rectangle starts at x 35 and the text
             ' at x 65, so adding 35 leaves a 5 px right margin. For example, a 200 px wide string
             ' gives a frame 235 wide.
-            Dim Framew As Double = e.Display.Measure2dText(My.Resources.OTL_Str_AttributePartIdMissing, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35
-            Framew = Math.Max(Framew, e.Display.Measure2dText(My.Resources.OTL_Str_DetectionUnsafe, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35)
-            Framew = Math.Max(Framew, e.Display.Measure2dText(My.Resources.OTL_Str_UserDefinedCurves, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35)
-            Framew = Math.Max(Framew, e.Display.Measure2dText(My.Resources.OTL_err_FailedCreateOutlines, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35)
+            Dim frameWidth As Double = e.Display.Measure2dText(My.Resources.OTL_Str_AttributePartIdMissing, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35
+            frameWidth = Math.Max(frameWidth, e.Display.Measure2dText(My.Resources.OTL_Str_DetectionUnsafe, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35)
+            frameWidth = Math.Max(frameWidth, e.Display.Measure2dText(My.Resources.OTL_Str_UserDefinedCurves, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35)
+            frameWidth = Math.Max(frameWidth, e.Display.Measure2dText(My.Resources.OTL_err_FailedCreateOutlines, New Rhino.Geometry.Point2d(0, 0), False, 0, 12, "Arial").Width + 35)
 
             ' A height of 106 covers the four rows spaced 25 apart at y 60 to 135, from y 45 down
             ' to y 151.
-            e.Display.Draw2dRectangle(New Rectangle(35, 45, Framew, 106), Drawing.Color.Black, 2, Color.FromArgb(210, 180, 180, 180))
+            e.Display.Draw2dRectangle(New Rectangle(35, 45, frameWidth, 106), Drawing.Color.Black, 2, Color.FromArgb(210, 180, 180, 180))
 
             e.Display.DrawSprite(IconUndefinedBitmap, New Rhino.Geometry.Point2d(50, 60), 20)
             ' Text y sits 2 above the sprite y so the text lines up with the icon.

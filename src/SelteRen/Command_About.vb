@@ -1,7 +1,3 @@
-Imports System.Globalization
-Imports System.Security
-Imports DrawUserTexts
-
 Namespace DrawUserTexts.SelteRen
 Public MustInherit Class Command_About
     Inherits Rhino.Commands.Command
