@@ -122,18 +122,18 @@ Public Class WS2D_OutlineToLineCommand
     OTLPreview.TextHeight = TextHeight
 
     ' Distinct user text keys across all document curves. They fill the key chooser.
-    Dim dictKeyList As List(Of String) = New List(Of String)
+    Dim userTextKeys As List(Of String) = New List(Of String)
     For Each obj As RhinoObject In doc.Objects.FindByObjectType(ObjectType.Curve)
       For Each KeyName As String In SelteRen.RhinoFunctions.GetUserStrings(obj)
-        If Not dictKeyList.Contains(KeyName) Then
-          dictKeyList.Add(KeyName)
+        If Not userTextKeys.Contains(KeyName) Then
+          userTextKeys.Add(KeyName)
         End If
       Next
     Next
     ' When no curve carries the saved key, any key ending in "reference", in any case, is used
     ' instead, such as PartReference. If several match, the last one found wins.
-    If Not dictKeyList.Contains(OTLPreview.ReferenceAttrKey) Then
-      For Each KeyName As String In dictKeyList
+    If Not userTextKeys.Contains(OTLPreview.ReferenceAttrKey) Then
+      For Each KeyName As String In userTextKeys
         If KeyName.ToLower.EndsWith("Reference".ToLower) Then
           OTLPreview.ReferenceAttrKey = KeyName
         End If
@@ -321,7 +321,7 @@ Public Class WS2D_OutlineToLineCommand
 
         If go.OptionIndex = idxReferenceAttributeKey Then
           ' The choices are the user text keys found on document curves when the command started.
-          OTLPreview.ReferenceAttrKey = If(Rhino.UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, dictKeyList, OTLPreview.ReferenceAttrKey), OTLPreview.ReferenceAttrKey)
+          OTLPreview.ReferenceAttrKey = If(Rhino.UI.Dialogs.ShowListBox(My.Resources.AddRef_ExistingAttributes, My.Resources.AddRef_SelectAttribute, userTextKeys, OTLPreview.ReferenceAttrKey), OTLPreview.ReferenceAttrKey)
         End If
 
         If go.OptionIndex = idxGroupingMode Then
