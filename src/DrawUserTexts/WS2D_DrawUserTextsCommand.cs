@@ -170,7 +170,7 @@ namespace DrawUserTexts.DrawUserTexts
 
                 if (gc.OptionIndex() == optEnumAttribute)
                 {
-                    Attribute = Conversions.ToString(Dialogs.ShowListBox(Resources.AddRef_ExistingAttributes, Resources.AddRef_SelectAttribute, ExistingUserTextKeys, Attribute)) ?? Attribute;
+                    Attribute = Dialogs.ShowListBox(Resources.AddRef_ExistingAttributes, Resources.AddRef_SelectAttribute, ExistingUserTextKeys, Attribute) as string ?? Attribute;
                     AddRefPreview.AttributeKey = Attribute;
                 }
 
@@ -181,7 +181,7 @@ namespace DrawUserTexts.DrawUserTexts
                     Array.ForEach(installed_fonts.Families, (fontfamily) => AllFonts.Add(fontfamily.Name));
                     installed_fonts.Dispose();
 
-                    FontName = Conversions.ToString(Dialogs.ShowListBox("Font Name", "Select a Font", AllFonts)) ?? FontName;
+                    FontName = Dialogs.ShowListBox("Font Name", "Select a Font", AllFonts) as string ?? FontName;
                     AddRefPreview.FontName = FontName;
                 }
 
@@ -267,9 +267,9 @@ namespace DrawUserTexts.DrawUserTexts
             var doc = CrvObj.Document;
             var Text = "";
 
-            if (Operators.CompareString(AttributeKey, "#ObjectName", false) == 0)
+            if (AttributeKey == "#ObjectName")
                 Text = CrvObj.Name;
-            else if (Operators.CompareString(AttributeKey, "#ObjectLayerName", false) == 0)
+            else if (AttributeKey == "#ObjectLayerName")
             {
                 var layer = doc.Layers.FindIndex(CrvObj.Attributes.LayerIndex);
                 if (layer is not null && layer.HasName)
@@ -364,9 +364,9 @@ namespace DrawUserTexts.DrawUserTexts
                 var i = 0;
                 // Picks the first unused suffix, so new styles never collide by name with existing
                 // ones, e.g. RefDimStyle_0, RefDimStyle_1, and so on.
-                while (!(doc.DimStyles.FindName("RefDimStyle_" + Conversions.ToString(i)) is null))
+                while (!(doc.DimStyles.FindName("RefDimStyle_" + i.ToString()) is null))
                     i += 1;
-                DimStyle.Name = "RefDimStyle_" + Conversions.ToString(i);
+                DimStyle.Name = "RefDimStyle_" + i.ToString();
                 ExistingMatchingDimesionStyle = doc.DimStyles.FindIndex(doc.DimStyles.Add(DimStyle, false));
             }
 

@@ -134,7 +134,7 @@ namespace DrawUserTexts.DrawUserTexts
             LengthBetweenOffsets = PlugIn.Settings.GetInteger("WS2D_OutlineToLine_LengthBetweenOffsets", 2000);
             // Offset is stored as a string, unlike the other lengths, so its decimals survive
             // between runs.
-            Offset = Conversions.ToDouble(PlugIn.Settings.GetString("WS2D_OutlineToLine_Offset", Conversions.ToString(8)));
+            Offset = Conversions.ToDouble(PlugIn.Settings.GetString("WS2D_OutlineToLine_Offset", "8"));
             LengthOffset = PlugIn.Settings.GetInteger("WS2D_OutlineToLine_LengthOffset", 100);
             AngleArrow = PlugIn.Settings.GetInteger("WS2D_OutlineToLine_AngleArrow", 30);
             LengthArrow = PlugIn.Settings.GetInteger("WS2D_OutlineToLine_LengthArrow", 50);
@@ -227,7 +227,7 @@ namespace DrawUserTexts.DrawUserTexts
                 OptionDouble ovLengthBetweenOffsets = new OptionDouble(LengthBetweenOffsets, 100, 100000);
                 OptionDouble ovOffset = new OptionDouble(Offset, 1, 200);
                 OptionDouble ovLengthOffset = new OptionDouble(LengthOffset, 1, 1000);
-                OptionDouble ovAngleArrow = new OptionDouble(AngleArrow, Conversions.ToDouble("0"), Conversions.ToDouble("180"));
+                OptionDouble ovAngleArrow = new OptionDouble(AngleArrow, 0d, 180d);
                 OptionDouble ovLengthArrow = new OptionDouble(LengthArrow, 1, 200);
                 // Only the options relevant to the current mode are shown. The other values are
                 // still read back from their OptionDouble objects when an option is clicked.
@@ -367,10 +367,8 @@ namespace DrawUserTexts.DrawUserTexts
                             // created afterwards if it does not exist.
                             DialogResult = Dialogs.ShowSelectLayerDialog(ref iLayerIndex, sLayerMessage, AllowNone, AllowCreateNewLayer, ref InitialCurrentButtonValue);
 
-                            // In Visual Basic conversion, true becomes -1, so the negation equals
-                            // 1 only when the dialog returned true. Any other result falls back to
-                            // layer 0.
-                            if (-Conversions.ToInteger(DialogResult) != 1)
+                            // Unless the dialog returned true, layer 0 is used.
+                            if (!DialogResult)
                             {
                                 iLayerIndex = 0;
                             }
@@ -390,7 +388,7 @@ namespace DrawUserTexts.DrawUserTexts
                         // Keys added during the command are not in this list.
                         var sks = Dialogs.ShowListBox(My.Resources.Resources.AddRef_ExistingAttributes, My.Resources.Resources.AddRef_SelectAttribute, usKeys, OTLPreview.ReferenceAttrKey);
                         if (sks is not null)
-                            OTLPreview.ReferenceAttrKey = Conversions.ToString(sks);
+                            OTLPreview.ReferenceAttrKey = (string)sks;
 
                     }
                 }
@@ -714,7 +712,7 @@ namespace DrawUserTexts.DrawUserTexts
 
                 // getting XY from the longest curve
                 Vector3d GroupBoundigBoxLongestCurveYAxis = GroupBoundigBoxLongestCurve.TangentAtStart;
-                GroupBoundigBoxLongestCurveYAxis.Rotate(Math.PI / Conversions.ToDouble("2"), Vector3d.ZAxis);
+                GroupBoundigBoxLongestCurveYAxis.Rotate(Math.PI / 2d, Vector3d.ZAxis);
 
 
                 var GroupBoundigBoxLongestCurvePlane = new Plane(GroupBoundigBoxLongestCurve.PointAtStart, GroupBoundigBoxLongestCurve.TangentAtStart, GroupBoundigBoxLongestCurveYAxis);
@@ -986,7 +984,7 @@ namespace DrawUserTexts.DrawUserTexts
                                     RhinoStructureType = COG[0].Geometry.GetUserString("RhinoStructure:Type");
                                 }
                                 // Trick, arrow mode for those part kind made with lines
-                                if (!string.IsNullOrEmpty(RhinoStructureType) && Operators.CompareString(RhinoStructureType.ToUpper(), "ARROW", false)==0)
+                                if (!string.IsNullOrEmpty(RhinoStructureType) && RhinoStructureType.ToUpper() == "ARROW")
                                 {
                                     CreateArrow(CurvesToAnalyze, ref OutlineCrvList1, COG, false);
                                     CreateArrow(MultipleCurvesToAnalyze, ref OutlineCrvList2, COG, true);
@@ -1023,7 +1021,7 @@ namespace DrawUserTexts.DrawUserTexts
             {
                 // The index in the name keeps the IDs of groups without a part distinct, so
                 // matching by part ID picks one group.
-                var CurveObjectsLocalGroup = new CurveObjectsGroup() { PartID = "Undefined_" + Conversions.ToString(i) };
+                var CurveObjectsLocalGroup = new CurveObjectsGroup() { PartID = "Undefined_" + i.ToString() };
                 var CrvObj = CurveObjects[i];
 
                 // only if not in groups yet
@@ -1147,7 +1145,7 @@ namespace DrawUserTexts.DrawUserTexts
                         }
 
                         // else we try to look for the nearest point of the offset contour, we get it even if it is a line. surprinsingly.
-                        CurvesUnionEdges[0].ClosestPoint(AMP.Centroid, out double tCrv, CurvesUnionEdges[0].GetLength() / Conversions.ToDouble("2"));
+                        CurvesUnionEdges[0].ClosestPoint(AMP.Centroid, out double tCrv, CurvesUnionEdges[0].GetLength() / 2d);
                         var BaseCrv = CurvesUnionEdges[0].PointAt(tCrv);
 
                         var LineBaseCrv = new Line(AMP.Centroid, BaseCrv);
@@ -1213,7 +1211,7 @@ namespace DrawUserTexts.DrawUserTexts
                                 // traitement des cas ou la courbe est trop petite pour faire ce qui est demande en options
 
                                 // Create outline for small curves
-                                if (offsetLength <= Conversions.ToDouble("2") * LengthOffset)
+                                if (offsetLength <= 2d * LengthOffset)
                                 {
                                     OutlinesCurvesList.Add(singleCrv.Trim(CurveEnd.Both, currentCrvLength / 4d));
                                 }
@@ -1324,9 +1322,9 @@ namespace DrawUserTexts.DrawUserTexts
                 double LenArrow = LengthArrow;
                 // The arm is capped at half the curve length. For example, a 60 curve with an
                 // arrow length of 50 gets arms of 30.
-                if (LengthArrow > BlendedCurveToOffset.GetLength() / Conversions.ToDouble("2"))
+                if (LengthArrow > BlendedCurveToOffset.GetLength() / 2d)
                 {
-                    LenArrow = BlendedCurveToOffset.GetLength() / Conversions.ToDouble("2");
+                    LenArrow = BlendedCurveToOffset.GetLength() / 2d;
                 }
 
 
@@ -1365,7 +1363,7 @@ namespace DrawUserTexts.DrawUserTexts
                 if (COG.HasOnlyOneBorder)
                 {
                     var UnitVector = BlendedCurveToOffset.TangentAtStart;
-                    UnitVector.Rotate(Math.PI / Conversions.ToDouble("2"), Vector3d.ZAxis);
+                    UnitVector.Rotate(Math.PI / 2d, Vector3d.ZAxis);
 
                     if (Swap)
                     {
@@ -1419,18 +1417,14 @@ namespace DrawUserTexts.DrawUserTexts
 
 
                     }
-                    catch (System.Exception ex0361)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex0361);
-                        var ex = ex0361;
-
                         // Any failure of the offset or the intersection falls back to the arm
                         // nearer the direction point.
                         if (StartPointTransformPos.DistanceTo(DirectionPoint) < StartPointTransformNeg.DistanceTo(DirectionPoint))
                             OutlinesCurvesList.Add(new LineCurve(StartPoint, StartPointTransformPos));
                         else
                             OutlinesCurvesList.Add(new LineCurve(StartPoint, StartPointTransformNeg));
-                        ProjectData.ClearProjectError();
                     }
                 }
 
@@ -1462,7 +1456,7 @@ namespace DrawUserTexts.DrawUserTexts
                 if (COG.HasOnlyOneBorder)
                 {
                     var UnitVector = BlendedCurveToOffset.TangentAtEnd;
-                    UnitVector.Rotate(Math.PI / Conversions.ToDouble("2"), Vector3d.ZAxis);
+                    UnitVector.Rotate(Math.PI / 2d, Vector3d.ZAxis);
 
                     if (Swap)
                     {
@@ -1484,7 +1478,7 @@ namespace DrawUserTexts.DrawUserTexts
                 {
                     try
                     {
-                        Curve[] OffsetedLn = BlendedCurveToOffset.Offset(DirectionPoint, Vector3d.ZAxis, Offset / Conversions.ToDouble("2"), ModelTol, CurveOffsetCornerStyle.Sharp);
+                        Curve[] OffsetedLn = BlendedCurveToOffset.Offset(DirectionPoint, Vector3d.ZAxis, Offset / 2d, ModelTol, CurveOffsetCornerStyle.Sharp);
                         if (OffsetedLn != null)
                         {
                             foreach (Curve CrvIndex in OffsetedLn)
@@ -1512,15 +1506,12 @@ namespace DrawUserTexts.DrawUserTexts
                             // end of intersection line or arrow if too small
                         }
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex);
-
                         if (EndPointTransformPos.DistanceTo(DirectionPoint) < EndPointTransformNeg.DistanceTo(DirectionPoint))
                             OutlinesCurvesList.Add(new LineCurve(EndPoint, EndPointTransformPos));
                         else
                             OutlinesCurvesList.Add(new LineCurve(EndPoint, EndPointTransformNeg));
-                        ProjectData.ClearProjectError();
 
                     }
 
