@@ -129,7 +129,7 @@ namespace DrawUserTexts.DrawUserTexts
 
                 // The range is zero to count minus one, and the meter advances by one per curve.
                 // With three curves the range is 0 to 2.
-                Rhino.UI.StatusBar.ShowProgressMeter(0, checked(InputCurveObjects.Count - 1),
+                Rhino.UI.StatusBar.ShowProgressMeter(0, InputCurveObjects.Count - 1,
                                                     global::DrawUserTexts.My.Resources.Resources.AddRef_GeneratingAnnotations, true, true);
 
                 foreach (CurveObject ObjpRef in InputCurveObjects)

@@ -1017,7 +1017,7 @@ namespace DrawUserTexts.DrawUserTexts
 
             // for all CurveObject in the no partID list
 
-            for (int i = 0, loopTo = CurveObjects.Count - 1; i <= loopTo; i++)
+            for (int i = 0; i < CurveObjects.Count; i++)
             {
                 // The index in the name keeps the IDs of groups without a part distinct, so
                 // matching by part ID picks one group.
@@ -1251,8 +1251,7 @@ namespace DrawUserTexts.DrawUserTexts
                                         // middle's start.
                                         double IntermediateCrvLength = MidCrv.GetLength() / (OutlineAmount + 1);
 
-                                        var loopTo = OutlineAmount;
-                                        for (int i = 1; i <= loopTo; i++)
+                                        for (int i = 1; i <= OutlineAmount; i++)
                                         {
                                             double OutlinePos = i * IntermediateCrvLength - LengthOffset / 2.0;
                                             Curve ToOutlineCrvPart = default;
@@ -1858,8 +1857,7 @@ namespace DrawUserTexts.DrawUserTexts
                                 NearestCOG = CurvesObjGroups2[0];
 
                                 // then compare to the rest of the groups and keep the nearest
-                                int loopTo = CurvesObjGroups2.Count - 1;
-                                for (int i = 1; i <= loopTo; i++)
+                                for (int i = 1; i < CurvesObjGroups2.Count; i++)
                                 {
                                     MyBox = CurvesObjGroups2[i].Box;
                                     center = MyBox.Center;
@@ -1889,8 +1887,7 @@ namespace DrawUserTexts.DrawUserTexts
                                 var center = MyBox.Center;
                                 double Dist2 = center.DistanceTo(PickedPoint);
                                 NearestCOG = PtIncludedBoxList[0];
-                                int loopTo1 = PtIncludedBoxList.Count - 1;
-                                for (int i = 1; i <= loopTo1; i++)
+                                for (int i = 1; i < PtIncludedBoxList.Count; i++)
                                 {
                                     MyBox = PtIncludedBoxList[i].Box;
                                     center = MyBox.Center;
