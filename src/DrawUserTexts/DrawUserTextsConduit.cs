@@ -26,7 +26,7 @@ namespace DrawUserTexts.DrawUserTexts
 
         public DrawUserTextsPreview()
         {
-            IconUndefinedBitmap = new DisplayBitmap(new Bitmap((Image)global::DrawUserTexts.My.Resources.Resources.Icon_Undefined));
+            IconUndefinedBitmap = new DisplayBitmap(new Bitmap(global::DrawUserTexts.My.Resources.Resources.Icon_Undefined));
             // Set before any recomputing setter runs, so labels built later use this mark when a
             // curve lacks the attribute.
             MissingTextFallbackValue = "<?>";
@@ -125,8 +125,6 @@ namespace DrawUserTexts.DrawUserTexts
             // for each curve in the loop below.
             if (InputCurves != null && InputCurves.Count > 0)
             {
-                RhinoDoc Doc = RhinoDoc.ActiveDoc;
-
                 // The range is zero to count minus one, and the meter advances by one per curve.
                 // With three curves the range is 0 to 2.
                 Rhino.UI.StatusBar.ShowProgressMeter(0, InputCurveObjects.Count - 1,

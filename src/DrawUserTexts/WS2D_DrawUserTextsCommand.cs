@@ -52,7 +52,7 @@ namespace DrawUserTexts.DrawUserTexts
         protected override Result RunTkCommand(RhinoDoc doc, RunMode mode)
         {
             // Creating a list of all User Text Keys that occur on an curve object in the document
-            var ExistingUserTextKeys = new System.Collections.Generic.List<string>();
+            var ExistingUserTextKeys = new List<string>();
             // Collects each user text key once across all curve objects. This list fills the
             // Attribute picker.
             foreach (RhinoObject RhinoObj in doc.Objects.FindByObjectType(ObjectType.Curve))
@@ -176,7 +176,7 @@ namespace DrawUserTexts.DrawUserTexts
 
                 else if (gc.OptionIndex() == optListFontName)
                 {
-                    var AllFonts = new System.Collections.Generic.List<string>();
+                    var AllFonts = new List<string>();
                     var installed_fonts = new InstalledFontCollection();
                     Array.ForEach(installed_fonts.Families, (fontfamily) => AllFonts.Add(fontfamily.Name));
                     installed_fonts.Dispose();
@@ -313,8 +313,6 @@ namespace DrawUserTexts.DrawUserTexts
             if (crv is null)
                 return null;
 
-            var AnnotationInfo = new AnnotationInfo();
-
             var AttributeValue = Text;
             // A fallback value replaces missing text. The result is flagged so it can be previewed
             // but is not added to the document.
@@ -323,7 +321,7 @@ namespace DrawUserTexts.DrawUserTexts
                 if (string.IsNullOrEmpty(MissingTextFallbackValue))
                     return null;
                 else
-                    AttributeValue = MissingTextFallbackValue; ;
+                    AttributeValue = MissingTextFallbackValue;
             }
 
             bool IsIntersecting = false;
@@ -374,7 +372,7 @@ namespace DrawUserTexts.DrawUserTexts
 
             double TextHeightReal = GetTextOnCurve(crv.Domain.Mid, doc, crv, AttributeValue, ExistingMatchingDimesionStyle.Id, attr, false).TextBoxHeight;
 
-            AnnotationInfo = GetTextOnCurve(crv.Domain.Mid, doc, crv, AttributeValue, ExistingMatchingDimesionStyle.Id, attr, false, TextHeightReal);
+            var AnnotationInfo = GetTextOnCurve(crv.Domain.Mid, doc, crv, AttributeValue, ExistingMatchingDimesionStyle.Id, attr, false, TextHeightReal);
 
             if (!AnnotationInfo.IsLongerThanCurve)
             {

@@ -115,13 +115,10 @@ namespace DrawUserTexts.DrawUserTexts
 
 
             // -> Rhino export language switch code
-            int lngRhinoLanguage;
-            CultureInfo theCI;
-            lngRhinoLanguage = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier;
+            int lngRhinoLanguage = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier;
             // The UI culture follows the Rhino language so the prompts taken from the resource
             // strings come out in that language.
-            theCI = new CultureInfo(lngRhinoLanguage);
-            Thread.CurrentThread.CurrentUICulture = theCI;
+            Thread.CurrentThread.CurrentUICulture = new CultureInfo(lngRhinoLanguage);
             // <- Rhino export language switch code
 
 
@@ -211,16 +208,13 @@ namespace DrawUserTexts.DrawUserTexts
                 int opListLayer = gOTL.AddOptionList(My.Resources.Resources.STD_Layer, LayerList, LayerIndex);
 
                 // Side offset inversion
-                int opSwitchSide = -1;
-                opSwitchSide = gOTL.AddOption(My.Resources.Resources.OTL_ChangeSide);
+                int opSwitchSide = gOTL.AddOption(My.Resources.Resources.OTL_ChangeSide);
 
                 // Side offset inversion for all outlines
-                int opSwitchSideAll = -1;
-                opSwitchSideAll = gOTL.AddOption(My.Resources.Resources.OTL_ChangeAllSides);
+                int opSwitchSideAll = gOTL.AddOption(My.Resources.Resources.OTL_ChangeAllSides);
 
                 // Pick Custom Base Curve
-                int opPickCurves = -1;
-                opPickCurves = gOTL.AddOption(My.Resources.Resources.OTL_ManualCurvesPick);
+                int opPickCurves = gOTL.AddOption(My.Resources.Resources.OTL_ManualCurvesPick);
 
                 // OutlineToLine command options
 
@@ -362,10 +356,9 @@ namespace DrawUserTexts.DrawUserTexts
                             bool AllowNone = true;
                             bool AllowCreateNewLayer = false;
                             bool InitialCurrentButtonValue = true;
-                            bool DialogResult;
                             // Layer creation is disabled in the dialog. The layer named below is
                             // created afterwards if it does not exist.
-                            DialogResult = Dialogs.ShowSelectLayerDialog(ref iLayerIndex, sLayerMessage, AllowNone, AllowCreateNewLayer, ref InitialCurrentButtonValue);
+                            bool DialogResult = Dialogs.ShowSelectLayerDialog(ref iLayerIndex, sLayerMessage, AllowNone, AllowCreateNewLayer, ref InitialCurrentButtonValue);
 
                             // Unless the dialog returned true, layer 0 is used.
                             if (!DialogResult)
@@ -728,10 +721,9 @@ namespace DrawUserTexts.DrawUserTexts
 
                 // getting GroupBoundigBox center; not fully correct
 
-                Transform TranfoMatGroup = default;
                 // Maps coordinates in the group plane back to world coordinates. The box corners
                 // and the edge lines below are converted with it.
-                TranfoMatGroup = Transform.ChangeBasis(GroupBoundigBoxLongestCurvePlane, Plane.WorldXY);
+                Transform TranfoMatGroup = Transform.ChangeBasis(GroupBoundigBoxLongestCurvePlane, Plane.WorldXY);
 
                 var BoundingBoxPts = new List<Point3d>();
 
@@ -1254,10 +1246,9 @@ namespace DrawUserTexts.DrawUserTexts
                                         for (int i = 1; i <= OutlineAmount; i++)
                                         {
                                             double OutlinePos = i * IntermediateCrvLength - LengthOffset / 2.0;
-                                            Curve ToOutlineCrvPart = default;
                                             if (OutlinePos > 0.0)
                                             {
-                                                ToOutlineCrvPart = MidCrv.Trim(CurveEnd.Start, OutlinePos);
+                                                var ToOutlineCrvPart = MidCrv.Trim(CurveEnd.Start, OutlinePos);
                                                 var CurrentCrvLength = ToOutlineCrvPart.GetLength() - LengthOffset;
                                                 if (CurrentCrvLength > 0.0 && !(ToOutlineCrvPart is null))
                                                 {
@@ -1338,7 +1329,7 @@ namespace DrawUserTexts.DrawUserTexts
                 if (StartPoint.Equals(BlendedCurveToOffset.PointAtEnd))
                     StartLine.Rotate(AngleArrow * Math.PI / 180.0 + Math.PI, Vector3d.ZAxis);
                 else
-                    StartLine.Rotate(AngleArrow * 3.1415926535897931d / 180.0, Vector3d.ZAxis);
+                    StartLine.Rotate(AngleArrow * Math.PI / 180.0, Vector3d.ZAxis);
 
                 // Both candidate arms, at +angle and −angle, are built so one can be chosen by
                 // side.
