@@ -130,17 +130,17 @@ namespace DrawUserTexts.DrawUserTexts
                 Rhino.UI.StatusBar.ShowProgressMeter(0, InputCurveObjects.Count - 1,
                                                     global::DrawUserTexts.My.Resources.Resources.AddRef_GeneratingAnnotations, true, true);
 
-                foreach (CurveObject ObjpRef in InputCurveObjects)
+                foreach (CurveObject CrvObj in InputCurveObjects)
                 {
                     // Advanced before the null check so that skipped entries still count toward
                     // the range.
                     Rhino.UI.StatusBar.UpdateProgressMeter(1, false);
 
-                    if (ObjpRef == null) continue;
+                    if (CrvObj == null) continue;
 
                     // The list of labels built so far is passed by reference, so each new label
                     // can be placed with respect to the earlier ones.
-                    AnnotationInfo InfoCrv = WS2D_DrawUserTextsCommand.CreateAnnotationInfo(ObjpRef, TextHeight, _FontName, InputCurves, null,
+                    AnnotationInfo InfoCrv = WS2D_DrawUserTextsCommand.CreateAnnotationInfo(CrvObj, TextHeight, _FontName, InputCurves, null,
                                                                                            ref _CreatedAnnotationsInfos, AttributeKey, MissingTextFallbackValue);
                     if (InfoCrv == null) continue;
 

@@ -379,9 +379,9 @@ namespace DrawUserTexts.DrawUserTexts
                     {
                         // Offers the keys gathered from all curves at the start of the command.
                         // Keys added during the command are not in this list.
-                        var sks = Dialogs.ShowListBox(My.Resources.Resources.AddRef_ExistingAttributes, My.Resources.Resources.AddRef_SelectAttribute, usKeys, OTLPreview.ReferenceAttrKey);
-                        if (sks is not null)
-                            OTLPreview.ReferenceAttrKey = (string)sks;
+                        var SelectedKey = Dialogs.ShowListBox(My.Resources.Resources.AddRef_ExistingAttributes, My.Resources.Resources.AddRef_SelectAttribute, usKeys, OTLPreview.ReferenceAttrKey);
+                        if (SelectedKey is not null)
+                            OTLPreview.ReferenceAttrKey = (string)SelectedKey;
 
                     }
                 }
