@@ -372,12 +372,6 @@ Friend Class WS2D_OutlineToLineCommand
                             PartCurves.Add(TryCast(crvobj, Rhino.DocObjects.CurveObject))
                         End If
                     Next
-                    Dim SelectedCurves As New List(Of Rhino.DocObjects.CurveObject)
-                    For Each SelectedCrvO As Rhino.DocObjects.CurveObject In CurveObjectList
-                        Dim COPartID As String = crvo.Attributes.GetUserString("PartID")
-                        If String.IsNullOrEmpty(PartID) Then PartID = crvo.Geometry.GetUserString("PartID")
-                        If Not String.IsNullOrEmpty(PartID) AndAlso COPartID = PartID Then SelectedCurves.Add(SelectedCrvO)
-                    Next
                     If PartCurves.Count > 0 Then
                         CurveObjGrpList.Add(PartCurves)
                         TestedStrings.Add(PartID)
@@ -964,7 +958,6 @@ Friend Class WS2D_OutlineToLineCommand
         For Each IterationCurveObjectGroup As CurveObjectsGroup In CurvesGroups
             If IterationCurveObjectGroup.PartID = PickedCurveObjectsGroup.PartID Then
                 Dim BaseCurveGroup As CurveObjectsGroup = IterationCurveObjectGroup
-                Dim OutlineBaseCurveList As New List(Of Curve)
                 ' Clicks go to the nearest curve of the picked group. Each click adds or removes
                 ' that curve's index.
                 Dim getPoint As New GetCurvesInOTLGroup(PickedCurveObjectsGroup)
@@ -1049,7 +1042,6 @@ Friend Class WS2D_OutlineToLineCommand
         Public Shared Function IdentifyPickedCurveIndex(ByVal CurvesGroup As CurveObjectsGroup, ByVal PickedPoint As Point3d) As Integer
             If CurvesGroup.Curves.Count = 0 Then Return -1
             If CurvesGroup.Curves.Count = 1 Then Return 0
-            Dim Crv0 As Curve = CurvesGroup.Curves(0)
             Dim CrvSelected As Integer = 0
             Dim t As Double = 0
             CurvesGroup.Curves(0).ClosestPoint(PickedPoint, t)
@@ -1059,7 +1051,6 @@ Friend Class WS2D_OutlineToLineCommand
                 Dim vDistance As Double = PickedPoint.DistanceTo(CurvesGroup.Curves(j).PointAt(t))
                 If vDistance < DistanceObserved Then
                     DistanceObserved = vDistance
-                    Crv0 = CurvesGroup.Curves(j)
                     CrvSelected = j
                 End If
             Next

@@ -66,8 +66,6 @@ Friend Class WS2D_DrawUserTextsCommand
     AddHandler RhinoDoc.DeselectAllObjects, AddressOf RefreshPreview
     AddHandler PreviewTimer.Tick, AddressOf PreviewTimerTick
 
-    Dim culture As CultureInfo = New CultureInfo(ApplicationSettings.AppearanceSettings.LanguageIdentifier)
-
     Dim TextAttribute As String = Me.PlugIn.Settings.GetString("WS2D_AddRef_Attribute", "Reference")
     AddRefPreview.AttributeKey = TextAttribute
     Dim TextHeight As Double = Me.PlugIn.Settings.GetDouble("WS2D_AddRef_TextHeight", 60.0)
