@@ -127,15 +127,12 @@ Friend Class WS2D_OutlineToLineCommand
             Dim LayerListIndex As Integer = go.AddOptionList(My.Resources.STD_Layer, LayerList, LayerIndex)
 
             'Inverse side of offset
-            Dim ChangeSide As Integer = -1
-            ChangeSide = go.AddOption(My.Resources.OTL_ChangeSide)
+            Dim ChangeSide As Integer = go.AddOption(My.Resources.OTL_ChangeSide)
 
-            Dim SwapAllSides As Integer = -1
-            SwapAllSides = go.AddOption(My.Resources.OTL_ChangeAllSides)
+            Dim SwapAllSides As Integer = go.AddOption(My.Resources.OTL_ChangeAllSides)
 
             'Changer l'axe sur une courbe custom
-            Dim SetOutlinesBase As Integer = -1
-            SetOutlinesBase = go.AddOption(My.Resources.OTL_ManualCurvesPick)
+            Dim SetOutlinesBase As Integer = go.AddOption(My.Resources.OTL_ManualCurvesPick)
 
             'Important Variables
 
@@ -425,8 +422,7 @@ Friend Class WS2D_OutlineToLineCommand
 
             'Get Transform to orient the curves
             ' create a transform to flatten the curve
-            Dim XForm As New Transform()
-            XForm = Transform.ChangeBasis(PolylinePlane, Plane.WorldXY)
+            Dim XForm As Transform = Transform.ChangeBasis(PolylinePlane, Plane.WorldXY)
             Dim TransfCorners As New List(Of Point3d)
             For Each corner As Point3d In GroupBoundingBox.GetCorners
                 corner.Transform(XForm)

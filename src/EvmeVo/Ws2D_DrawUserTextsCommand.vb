@@ -261,8 +261,6 @@ Friend Class WS2D_DrawUserTextsCommand
                                               Optional ByVal CurvesToIntersect As List(Of Curve) = Nothing, Optional ByVal CurvesToIgnore As List(Of Curve) = Nothing,
                                               Optional ByRef ExistingAnnotations As List(Of AnnotationInfo) = Nothing, Optional ByVal MissingTextFallbackValue As String = "") As AnnotationInfo
 
-    Dim myAnnotationInfo As New AnnotationInfo()
-
     If crv Is Nothing Then Return Nothing
 
     Dim TextString As String = Text
@@ -315,7 +313,7 @@ Friend Class WS2D_DrawUserTextsCommand
     ' pass passes that height in so the gap from the curve allows for text taller than the style
     ' height.
     Dim TextBoxHeight As Double = GetTextOnCurve(crv.Domain.Mid, doc, crv, TextString, DimStyle.Id, attr, False).TextBoxHeight
-    myAnnotationInfo = GetTextOnCurve(crv.Domain.Mid, doc, crv, TextString, DimStyle.Id, attr, False, TextBoxHeight)
+    Dim myAnnotationInfo As AnnotationInfo = GetTextOnCurve(crv.Domain.Mid, doc, crv, TextString, DimStyle.Id, attr, False, TextBoxHeight)
 
     If myAnnotationInfo.IsLongerThanCurve = False Then
       intersectionResult = TextHasIntersections(doc, myAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
