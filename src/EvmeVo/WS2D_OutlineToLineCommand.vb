@@ -270,16 +270,16 @@ Friend Class WS2D_OutlineToLineCommand
         Me.PlugIn.Settings.SetBool("WS2D_OutlineToLine_MustAddRef", MustAddRef)
         Me.PlugIn.Settings.SetDouble("WS2D_OutlineToLine_TextHeight", TextHeight)
 
-        Dim LayerIdx As Layer = doc.Layers.FindName(LayerName)
+        Dim OutputLayer As Layer = doc.Layers.FindName(LayerName)
         ' A missing layer is created in light green.
-        If LayerIdx Is Nothing Then LayerIdx = doc.Layers(doc.Layers.Add(LayerName, Color.LightGreen))
+        If OutputLayer Is Nothing Then OutputLayer = doc.Layers(doc.Layers.Add(LayerName, Color.LightGreen))
 
         For Each Group As CurveObjectsGroup In OTLPreview.PreviewCurvesObjectsGroups
             If Not Group Is Nothing AndAlso Group.Count <> 0 Then
                 ' The marks copy the attributes of the group's first curve but move to the chosen
                 ' layer and take the layer colour.
                 Dim OriginalGroupAttributes As ObjectAttributes = Group.Item(0).Attributes
-                OriginalGroupAttributes.LayerIndex = LayerIdx.Index
+                OriginalGroupAttributes.LayerIndex = OutputLayer.Index
                 OriginalGroupAttributes.ColorSource = ObjectColorSource.ColorFromLayer
                 For Each Edge As Curve In Group.CurrentOutlines
                     doc.Objects.AddCurve(Edge, OriginalGroupAttributes)
@@ -297,7 +297,7 @@ Friend Class WS2D_OutlineToLineCommand
         If MustAddRef = True AndAlso Not OTLPreview.CreatedAnnotationsInfos Is Nothing Then
             For Each AnnotationInfo As AnnotationInfo In OTLPreview.CreatedAnnotationsInfos
                 Dim AnnotationAttributes As ObjectAttributes = AnnotationInfo.Attributes
-                AnnotationAttributes.LayerIndex = LayerIdx.Index
+                AnnotationAttributes.LayerIndex = OutputLayer.Index
                 AnnotationAttributes.ColorSource = ObjectColorSource.ColorFromLayer
                 ' Leaders are rebuilt from the text entity with their 2D path on World XY.
                 If AnnotationInfo.IsLeader = False Then
@@ -496,32 +496,32 @@ Friend Class WS2D_OutlineToLineCommand
                 End If
 
                 'Find other curves overlapping the found curves (Group B) (ex: Short side of a I beam)
-                Dim ListCrvListCrvWeb1Next As New List(Of Curve)
+                Dim ListCrvWeb1Next As New List(Of Curve)
                 Dim ListCrvRemainingNext As New List(Of Curve)
                 For Each crv As Curve In ListCrvOther
                     ' A looser 60 degree tolerance adds curves that continue the first side
                     ' around corners.
                     Dim Tangent As Boolean = ListCrvWeb1.Exists(Function(web1crv) SelteRen.RhinoFunctions.CurvesAreTangent(crv, web1crv, Math.PI / 3, False))
                     If Tangent Then
-                        ListCrvListCrvWeb1Next.Add(crv)
+                        ListCrvWeb1Next.Add(crv)
                     Else
                         ListCrvRemainingNext.Add(crv)
                     End If
                 Next
-                ListCrvWeb1.AddRange(ListCrvListCrvWeb1Next)
+                ListCrvWeb1.AddRange(ListCrvWeb1Next)
 
                 'Find other curves overlapping the found curves (Group A)
                 Dim ListCrvRemainingNextNext As New List(Of Curve)
-                ListCrvListCrvWeb1Next.Clear()
+                ListCrvWeb1Next.Clear()
                 For Each RemainingCrv As Curve In ListCrvRemainingNext
                     Dim Tangent As Boolean = ListCrvWeb1.Exists(Function(web1Crv) SelteRen.RhinoFunctions.CurvesAreTangent(RemainingCrv, web1Crv, Math.PI / 3, False))
                     If Tangent Then
-                        ListCrvListCrvWeb1Next.Add(RemainingCrv)
+                        ListCrvWeb1Next.Add(RemainingCrv)
                     Else
                         ListCrvRemainingNextNext.Add(RemainingCrv)
                     End If
                 Next
-                ListCrvWeb1.AddRange(ListCrvListCrvWeb1Next)
+                ListCrvWeb1.AddRange(ListCrvWeb1Next)
 
                 CrvsToKeep = ListCrvWeb1
                 'Finalize
@@ -950,7 +950,7 @@ Friend Class WS2D_OutlineToLineCommand
 
         Dim PickedCurveObjectsGroup As CurveObjectsGroup = PickGroup(CurvesGroups, My.Resources.OTL_Str_PickItemForManualUpdate, False)
         If PickedCurveObjectsGroup Is Nothing Then Return CurvesGroups
-        Dim PickSideCurvesGroup As New List(Of CurveObjectsGroup)
+        Dim UpdatedGroups As New List(Of CurveObjectsGroup)
         For Each IterationCurveObjectGroup As CurveObjectsGroup In CurvesGroups
             If IterationCurveObjectGroup.PartID = PickedCurveObjectsGroup.PartID Then
                 Dim BaseCurveGroup As CurveObjectsGroup = IterationCurveObjectGroup
@@ -968,12 +968,12 @@ Friend Class WS2D_OutlineToLineCommand
                         PickingCurve = False
                     End If
                 End While
-                PickSideCurvesGroup.Add(BaseCurveGroup)
+                UpdatedGroups.Add(BaseCurveGroup)
             Else
-                PickSideCurvesGroup.Add(IterationCurveObjectGroup)
+                UpdatedGroups.Add(IterationCurveObjectGroup)
             End If
         Next
-        Return PickSideCurvesGroup
+        Return UpdatedGroups
     End Function
     Private Function ReverseOneGroupOffset(ByVal CurvesGroups As List(Of CurveObjectsGroup)) As List(Of CurveObjectsGroup)
         If CurvesGroups Is Nothing OrElse CurvesGroups.Count < 1 Then Return CurvesGroups
@@ -981,17 +981,17 @@ Friend Class WS2D_OutlineToLineCommand
         ' side swap.
         Dim PickedGroup As CurveObjectsGroup = PickGroup(CurvesGroups, "Click near a part to switch its offset side", True)
         If PickedGroup Is Nothing Then Return CurvesGroups
-        Dim GroupListWithoutCustomCurvesSelect As New List(Of CurveObjectsGroup)
+        Dim UpdatedGroups As New List(Of CurveObjectsGroup)
         For Each item As CurveObjectsGroup In CurvesGroups
             If item.PartID = PickedGroup.PartID Then
                 Dim AlteredGroup As CurveObjectsGroup = item
                 AlteredGroup.SwapOutlineSide()
-                GroupListWithoutCustomCurvesSelect.Add(AlteredGroup)
+                UpdatedGroups.Add(AlteredGroup)
             Else
-                GroupListWithoutCustomCurvesSelect.Add(item)
+                UpdatedGroups.Add(item)
             End If
         Next
-        Return GroupListWithoutCustomCurvesSelect
+        Return UpdatedGroups
     End Function
     Private Function PickGroup(ByVal CurvesGroups As List(Of CurveObjectsGroup), ByVal commandPrompt As String, ByVal FilterGroupsWithCustomCurvesSelection As Boolean) As CurveObjectsGroup
         'Check if Input is correct
@@ -1099,13 +1099,13 @@ Friend Class WS2D_OutlineToLineCommand
             If FilteredGroupsList.Count = 1 Then
                 SelectedCurveObjGroup = FilteredGroupsList.Item(0)
             Else
-                Dim ListBoxList As New List(Of CurveObjectsGroup)
+                Dim ContainingGroups As New List(Of CurveObjectsGroup)
                 'Loop in every group
                 For Each Group As CurveObjectsGroup In FilteredGroupsList
                     Dim BoundingBox As Box = Group.Box
-                    If BoundingBox.Contains(PickedPoint, False) Then ListBoxList.Add(Group)
+                    If BoundingBox.Contains(PickedPoint, False) Then ContainingGroups.Add(Group)
                 Next
-                Dim boundingBoxCount As Integer = ListBoxList.Count
+                Dim boundingBoxCount As Integer = ContainingGroups.Count
                 ' if picked point is not contained in any box, then take closest center
                 If boundingBoxCount = 0 Then
                     Dim ptDistance As Double = FilteredGroupsList.Item(0).Box.Center.DistanceTo(PickedPoint)
@@ -1117,15 +1117,15 @@ Friend Class WS2D_OutlineToLineCommand
                         End If
                     Next
                 ElseIf boundingBoxCount = 1 Then
-                    SelectedCurveObjGroup = ListBoxList.Item(0)
+                    SelectedCurveObjGroup = ContainingGroups.Item(0)
                 Else
                     'If Group Box got two boxes with the good option continue, then take closest center
-                    Dim ptDistance As Double = ListBoxList.Item(0).Box.Center.DistanceTo(PickedPoint)
-                    SelectedCurveObjGroup = ListBoxList.Item(0)
-                    For j As Integer = 1 To ListBoxList.Count - 1
-                        If ListBoxList.Item(j).Box.Center.DistanceTo(PickedPoint) <= ptDistance Then
-                            SelectedCurveObjGroup = ListBoxList.Item(j)
-                            ptDistance = ListBoxList.Item(j).Box.Center.DistanceTo(PickedPoint)
+                    Dim ptDistance As Double = ContainingGroups.Item(0).Box.Center.DistanceTo(PickedPoint)
+                    SelectedCurveObjGroup = ContainingGroups.Item(0)
+                    For j As Integer = 1 To ContainingGroups.Count - 1
+                        If ContainingGroups.Item(j).Box.Center.DistanceTo(PickedPoint) <= ptDistance Then
+                            SelectedCurveObjGroup = ContainingGroups.Item(j)
+                            ptDistance = ContainingGroups.Item(j).Box.Center.DistanceTo(PickedPoint)
                         End If
                     Next
                 End If

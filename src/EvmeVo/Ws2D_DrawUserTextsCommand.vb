@@ -411,7 +411,7 @@ Friend Class WS2D_DrawUserTextsCommand
       For Each v As Vector2d In Vectors
         'direction 1
         For Each p As Point3d In LeaderStartPoints
-          Dim localog As Plane = Plane.WorldXY
+          Dim TextPlane As Plane = Plane.WorldXY
           pntList.Clear()
           pntList.Add(New Point3d(p.X, p.Y, 0))
           pntList.Add(New Point3d(p.X + v.X, p.Y + v.Y, 0))
@@ -420,12 +420,12 @@ Friend Class WS2D_DrawUserTextsCommand
 
           myAnnotationInfo.LeaderPath3D = pntList
 
-          localog.Origin = myAnnotationInfo.LeaderPath3D(2)
-          myAnnotationInfo.TextLeftStartPlane = New Plane(localog)
-          localog.OriginX += myAnnotationInfo.TextBoxWidth / 2
+          TextPlane.Origin = myAnnotationInfo.LeaderPath3D(2)
+          myAnnotationInfo.TextLeftStartPlane = New Plane(TextPlane)
+          TextPlane.OriginX += myAnnotationInfo.TextBoxWidth / 2
           ' On right-going leaders the text centre is half a width right of the landing end, and
           ' the left start is the landing end.
-          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, localog, DimStyle, False, 0, 0)
+          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, TextPlane, DimStyle, False, 0, 0)
 
 
           intersectionResult = TextHasIntersections(doc, myAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
@@ -441,14 +441,14 @@ Friend Class WS2D_DrawUserTextsCommand
           pntList.Add(New Point3d(p.X - v.X - 200, p.Y + v.Y, 0))
 
           myAnnotationInfo.LeaderPath3D = pntList
-          localog.Origin = myAnnotationInfo.LeaderPath3D(2)
+          TextPlane.Origin = myAnnotationInfo.LeaderPath3D(2)
           ' On left-going leaders the text centre is half a width left of the landing end, and the
           ' left start is a full width left.
-          localog.OriginX -= myAnnotationInfo.TextBoxWidth / 2
-          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, localog, DimStyle, False, 0, 0)
+          TextPlane.OriginX -= myAnnotationInfo.TextBoxWidth / 2
+          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, TextPlane, DimStyle, False, 0, 0)
 
-          localog.OriginX -= myAnnotationInfo.TextBoxWidth / 2
-          myAnnotationInfo.TextLeftStartPlane = New Plane(localog)
+          TextPlane.OriginX -= myAnnotationInfo.TextBoxWidth / 2
+          myAnnotationInfo.TextLeftStartPlane = New Plane(TextPlane)
 
           intersectionResult = TextHasIntersections(doc, myAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
           If intersectionResult = False Then
@@ -464,10 +464,10 @@ Friend Class WS2D_DrawUserTextsCommand
 
           myAnnotationInfo.LeaderPath3D = pntList
 
-          localog.Origin = myAnnotationInfo.LeaderPath3D(2)
-          myAnnotationInfo.TextLeftStartPlane = New Plane(localog)
-          localog.OriginX += myAnnotationInfo.TextBoxWidth / 2
-          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, localog, DimStyle, False, 0, 0)
+          TextPlane.Origin = myAnnotationInfo.LeaderPath3D(2)
+          myAnnotationInfo.TextLeftStartPlane = New Plane(TextPlane)
+          TextPlane.OriginX += myAnnotationInfo.TextBoxWidth / 2
+          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, TextPlane, DimStyle, False, 0, 0)
 
           intersectionResult = TextHasIntersections(doc, myAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
           If intersectionResult = False Then
@@ -482,12 +482,12 @@ Friend Class WS2D_DrawUserTextsCommand
           pntList.Add(New Point3d(p.X - v.X - 200, p.Y - v.Y, 0))
 
           myAnnotationInfo.LeaderPath3D = pntList
-          localog.Origin = myAnnotationInfo.LeaderPath3D(2)
-          localog.OriginX -= myAnnotationInfo.TextBoxWidth / 2
-          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, localog, DimStyle, False, 0, 0)
+          TextPlane.Origin = myAnnotationInfo.LeaderPath3D(2)
+          TextPlane.OriginX -= myAnnotationInfo.TextBoxWidth / 2
+          myAnnotationInfo.TextEntity = TextEntity.Create(TextString, TextPlane, DimStyle, False, 0, 0)
 
-          localog.OriginX -= myAnnotationInfo.TextBoxWidth / 2
-          myAnnotationInfo.TextLeftStartPlane = New Plane(localog)
+          TextPlane.OriginX -= myAnnotationInfo.TextBoxWidth / 2
+          myAnnotationInfo.TextLeftStartPlane = New Plane(TextPlane)
 
           intersectionResult = TextHasIntersections(doc, myAnnotationInfo, CurvesToIntersect, CurvesToIgnore, ExistingAnnotations)
           If intersectionResult = False Then
