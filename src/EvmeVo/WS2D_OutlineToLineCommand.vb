@@ -415,7 +415,7 @@ Friend Class WS2D_OutlineToLineCommand
             Dim PolylinePlane As New Plane(BaseCurve.PointAtStart, BaseCurve.TangentAtStart, DirectionVect)
 
             'GroupCurve BoundingBox
-            Dim GroupBoundingBox As BoundingBox = (CurveObjectGroup.Item(0).CurveGeometry.GetBoundingBox(PolylinePlane))
+            Dim GroupBoundingBox As BoundingBox = CurveObjectGroup.Item(0).CurveGeometry.GetBoundingBox(PolylinePlane)
             For Each CrvObj As Rhino.DocObjects.CurveObject In CurveObjectGroup
                 GroupBoundingBox.Union(CrvObj.CurveGeometry.GetBoundingBox(PolylinePlane))
             Next
@@ -673,7 +673,7 @@ Friend Class WS2D_OutlineToLineCommand
                     ' Containment is tested in World XY, so the group is expected to lie flat
                     ' there.
                     If JoinedCurve.Contains(MAP.Centroid, Plane.WorldXY, Tol) = PointContainment.Inside Then
-                        Return (MAP.Centroid)
+                        Return MAP.Centroid
                     Else
                         Dim OutlineDirectionParameter As Double = 0
                         ' For a non-convex outline whose centroid lies outside, the closest point
@@ -688,15 +688,15 @@ Friend Class WS2D_OutlineToLineCommand
                         Dim Xform As Transform = Transform.Translation(Dir)
 
                         ClosestPoint.Transform(Xform)
-                        Return (ClosestPoint)
+                        Return ClosestPoint
                     End If
                 Else
                     ' An open join, or one that gives several pieces, falls back to the box
                     ' centre.
-                    Return ((COG.Box.Center))
+                    Return COG.Box.Center
                 End If
             Else
-                Return ((COG.Box.Center))
+                Return COG.Box.Center
             End If
         End If
     End Function
