@@ -9,8 +9,6 @@ Imports Rhino.UI
 Imports System.Windows.Forms
 Imports System.Drawing.Text
 Imports Rhino.DocObjects
-Imports System.Globalization
-Imports System.Threading
 Imports DrawUserTexts.SelteRen
 
 Namespace DrawUserTexts.EvmeVo
