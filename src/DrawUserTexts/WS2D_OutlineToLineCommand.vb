@@ -875,10 +875,10 @@ Public Class WS2D_OutlineToLineCommand
         crTan.Reverse()
       End If
 
-      Dim transform_Copy1 As Rhino.Geometry.Transform = Transform.Translation(crTan)
-      Dim point_Copy1 As Point3d = BlendedCurveToOffset.PointAtStart
-      point_Copy1.Transform(transform_Copy1)
-      Return point_Copy1
+      Dim Xform As Rhino.Geometry.Transform = Transform.Translation(crTan)
+      Dim DirectionPoint As Point3d = BlendedCurveToOffset.PointAtStart
+      DirectionPoint.Transform(Xform)
+      Return DirectionPoint
 
     Else
       Dim listcrv As List(Of Curve) = New List(Of Curve)
@@ -1100,21 +1100,21 @@ Public Class WS2D_OutlineToLineCommand
         vect.Rotate(AngleArrow * Math.PI / 180, Vector3d.ZAxis)
       End If
 
-      Dim transform_Assembly1 As Rhino.Geometry.Transform = Transform.Translation(vect)
-      Dim point_Assembly1 As Point3d = StPt
-      point_Assembly1.Transform(transform_Assembly1)
+      Dim XformPt1 As Rhino.Geometry.Transform = Transform.Translation(vect)
+      Dim EndPointarrowPt1 As Point3d = StPt
+      EndPointarrowPt1.Transform(XformPt1)
 
-      Dim vect_Copy1 As Vector3d = blendedCurve.TangentAtStart * loc_LengthArrow
+      Dim VectorPt2 As Vector3d = blendedCurve.TangentAtStart * loc_LengthArrow
       If StPt.Equals(blendedCurve.PointAtEnd) Then
-        vect_Copy1.Rotate(-AngleArrow * Math.PI / 180 + Math.PI, Vector3d.ZAxis)
+        VectorPt2.Rotate(-AngleArrow * Math.PI / 180 + Math.PI, Vector3d.ZAxis)
       Else
-        vect_Copy1.Rotate(-AngleArrow * Math.PI / 180, Vector3d.ZAxis)
+        VectorPt2.Rotate(-AngleArrow * Math.PI / 180, Vector3d.ZAxis)
       End If
 
 
-      Dim transform_Copy1 As Rhino.Geometry.Transform = Transform.Translation(vect_Copy1)
-      Dim point_Copy1 As Point3d = StPt
-      point_Copy1.Transform(transform_Copy1)
+      Dim XformPt2 As Rhino.Geometry.Transform = Transform.Translation(VectorPt2)
+      Dim EndPointarrowPt2 As Point3d = StPt
+      EndPointarrowPt2.Transform(XformPt2)
 
       ' Single border: keep the candidate nearer a point one unit beside the start. That point is
       ' left of the tangent, or right when Swap is set.
@@ -1125,18 +1125,18 @@ Public Class WS2D_OutlineToLineCommand
           crTan.Reverse()
         End If
 
-        Dim transform_Copy1b As Rhino.Geometry.Transform = Transform.Translation(crTan)
-        Dim point_Copy1b As Point3d = blendedCurve.PointAtStart
-        point_Copy1b.Transform(transform_Copy1b)
+        Dim XForm As Rhino.Geometry.Transform = Transform.Translation(crTan)
+        Dim ExternPoint As Point3d = blendedCurve.PointAtStart
+        ExternPoint.Transform(XForm)
 
-        Dim dist1 As Double = point_Assembly1.DistanceTo(point_Copy1b)
+        Dim dist1 As Double = EndPointarrowPt1.DistanceTo(ExternPoint)
 
 
-        Dim dist2 As Double = point_Copy1.DistanceTo(point_Copy1b)
+        Dim dist2 As Double = EndPointarrowPt2.DistanceTo(ExternPoint)
         If dist1 < dist2 Then
-          OutlinesCurvesList.Add(New LineCurve(StPt, point_Assembly1))
+          OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt1))
         Else
-          OutlinesCurvesList.Add(New LineCurve(StPt, point_Copy1))
+          OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt2))
         End If
 
       Else
@@ -1151,16 +1151,16 @@ Public Class WS2D_OutlineToLineCommand
 
 
               If crvFromArray Is Nothing Then Continue For
-              Dim ListInt1 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, point_Assembly1), Tolerance, Tolerance)
+              Dim ListInt1 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, EndPointarrowPt1), Tolerance, Tolerance)
               If ListInt1.Count > 0 Then
-                OutlinesCurvesList.Add(New LineCurve(StPt, point_Assembly1))
+                OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt1))
                 Exit For
               End If
 
 
-              Dim ListInt2 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, point_Copy1), Tolerance, Tolerance)
+              Dim ListInt2 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, EndPointarrowPt2), Tolerance, Tolerance)
               If ListInt2.Count > 0 Then
-                OutlinesCurvesList.Add(New LineCurve(StPt, point_Copy1))
+                OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt2))
                 Exit For
               End If
             Next
@@ -1169,10 +1169,10 @@ Public Class WS2D_OutlineToLineCommand
         Catch ex As Exception
           ' If the offset throws, the candidate whose tip is nearer the direction point is kept
           ' instead.
-          If point_Assembly1.DistanceTo(PointForOutLineOK) < point_Copy1.DistanceTo(PointForOutLineOK) Then
-            OutlinesCurvesList.Add(New LineCurve(StPt, point_Assembly1))
+          If EndPointarrowPt1.DistanceTo(PointForOutLineOK) < EndPointarrowPt2.DistanceTo(PointForOutLineOK) Then
+            OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt1))
           Else
-            OutlinesCurvesList.Add(New LineCurve(StPt, point_Copy1))
+            OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt2))
           End If
         End Try
 
@@ -1187,21 +1187,21 @@ Public Class WS2D_OutlineToLineCommand
         vect.Rotate((AngleArrow * Math.PI / 180), Vector3d.ZAxis)
       End If
 
-      Dim transformend_Assembly1 As Rhino.Geometry.Transform = Transform.Translation(vect)
-      Dim pointend_Assembly1 As Point3d = StPt
-      pointend_Assembly1.Transform(transformend_Assembly1)
+      Dim XformPt1AtEnd As Rhino.Geometry.Transform = Transform.Translation(vect)
+      Dim EndPointarrowPt1AtEnd As Point3d = StPt
+      EndPointarrowPt1AtEnd.Transform(XformPt1AtEnd)
 
-      vect_Copy1 = blendedCurve.TangentAtEnd * loc_LengthArrow
+      VectorPt2 = blendedCurve.TangentAtEnd * loc_LengthArrow
 
       If StPt.Equals(blendedCurve.PointAtEnd) Then
-        vect_Copy1.Rotate(-(AngleArrow * Math.PI / 180) + Math.PI, Vector3d.ZAxis)
+        VectorPt2.Rotate(-(AngleArrow * Math.PI / 180) + Math.PI, Vector3d.ZAxis)
       Else
-        vect_Copy1.Rotate(-AngleArrow * Math.PI / 180, Vector3d.ZAxis)
+        VectorPt2.Rotate(-AngleArrow * Math.PI / 180, Vector3d.ZAxis)
       End If
 
-      transform_Copy1 = Transform.Translation(vect_Copy1)
-      point_Copy1 = StPt
-      point_Copy1.Transform(transform_Copy1)
+      XformPt2 = Transform.Translation(VectorPt2)
+      EndPointarrowPt2 = StPt
+      EndPointarrowPt2.Transform(XformPt2)
 
       If COG.HasOnlyOneBorder Then
         Dim crTan As Vector3d = blendedCurve.TangentAtEnd
@@ -1209,18 +1209,18 @@ Public Class WS2D_OutlineToLineCommand
         If Swap Then
           crTan.Reverse()
         End If
-        Dim transform_Copy1b As Rhino.Geometry.Transform = Transform.Translation(crTan)
-        Dim point_Copy1b As Point3d = blendedCurve.PointAtEnd
-        point_Copy1b.Transform(transform_Copy1b)
+        Dim XForm As Rhino.Geometry.Transform = Transform.Translation(crTan)
+        Dim ExternPoint As Point3d = blendedCurve.PointAtEnd
+        ExternPoint.Transform(XForm)
 
-        Dim dist1 As Double = pointend_Assembly1.DistanceTo(point_Copy1b)
+        Dim dist1 As Double = EndPointarrowPt1AtEnd.DistanceTo(ExternPoint)
 
 
-        Dim dist2 As Double = point_Copy1.DistanceTo(point_Copy1b)
+        Dim dist2 As Double = EndPointarrowPt2.DistanceTo(ExternPoint)
         If dist1 < dist2 Then
-          OutlinesCurvesList.Add(New LineCurve(StPt, pointend_Assembly1))
+          OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt1AtEnd))
         Else
-          OutlinesCurvesList.Add(New LineCurve(StPt, point_Copy1))
+          OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt2))
         End If
 
       Else
@@ -1233,26 +1233,26 @@ Public Class WS2D_OutlineToLineCommand
 
 
               If crvFromArray Is Nothing Then Continue For
-              Dim ListInt1 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, pointend_Assembly1), Tolerance, Tolerance)
+              Dim ListInt1 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, EndPointarrowPt1AtEnd), Tolerance, Tolerance)
               If ListInt1.Count > 0 Then
-                OutlinesCurvesList.Add(New LineCurve(StPt, pointend_Assembly1))
+                OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt1AtEnd))
                 Exit For
               End If
 
 
-              Dim ListInt2 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, point_Copy1), Tolerance, Tolerance)
+              Dim ListInt2 As CurveIntersections = Intersection.CurveCurve(crvFromArray, New LineCurve(StPt, EndPointarrowPt2), Tolerance, Tolerance)
               If ListInt2.Count > 0 Then
-                OutlinesCurvesList.Add(New LineCurve(StPt, point_Copy1))
+                OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt2))
                 Exit For
               End If
             Next
           End If
 
         Catch ex As Exception
-          If pointend_Assembly1.DistanceTo(PointForOutLineOK) < point_Copy1.DistanceTo(PointForOutLineOK) Then
-            OutlinesCurvesList.Add(New LineCurve(StPt, pointend_Assembly1))
+          If EndPointarrowPt1AtEnd.DistanceTo(PointForOutLineOK) < EndPointarrowPt2.DistanceTo(PointForOutLineOK) Then
+            OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt1AtEnd))
           Else
-            OutlinesCurvesList.Add(New LineCurve(StPt, point_Copy1))
+            OutlinesCurvesList.Add(New LineCurve(StPt, EndPointarrowPt2))
           End If
 
         End Try
